@@ -1,6 +1,5 @@
 using System;
 
-using Pcug;
 
 
 namespace DATACONNECTION

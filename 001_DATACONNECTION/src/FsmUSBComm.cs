@@ -4,9 +4,6 @@ using System.Threading;
 
 namespace DATACONNECTION
 {
-    using Usb30Server;
-    using UsbServerInfo;
-    using UsbServerParameter;
     using System.Windows.Forms;
     using System.Collections;
 

@@ -1,8 +1,3 @@
-using DATACONNECTION.APIs;
-using DATACONNECTION.APIs.Fsm;
-using DATACONNECTION.Constants;
-using DATACONNECTION.Controls;
-using DATACONNECTION.Services;
 using System;
 using System.Threading;
 using System.Windows.Forms;

@@ -1,5 +1,5 @@
 using System;
-using DATACONNECTION.Pcug;
+using static DATACONNECTION.Pcug;
 
 namespace DATACONNECTION_70
 {

@@ -1,0 +1,1 @@
+namespace DATACONNECTION { public class ParameterDefinition {} }

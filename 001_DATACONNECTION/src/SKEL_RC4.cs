@@ -1,0 +1,1 @@
+namespace Usb30 { static class RC4 {} }

@@ -1,0 +1,1 @@
+namespace Usb30Library { static class SELNODORFileHandler {} }

@@ -1,0 +1,5 @@
+namespace Fsm70 {
+    public partial class UsbCoreClass {
+        private static void ImageStreamingThreadProc() { }
+    }
+}
