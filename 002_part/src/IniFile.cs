@@ -25,7 +25,7 @@ public static class IniFile
 	}
 	public static String INI_FILE_NAME
 	{
-		get { return Path.Combine(ELNOZO_DIRECTORY, @"DataConnection\fsmdc.ini"); }
+		get { return ELNOZO_DIRECTORY + @"\DataConnection\fsmdc.ini"; }
 	}
 
     static String PATH
