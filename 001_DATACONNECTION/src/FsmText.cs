@@ -75,7 +75,7 @@ namespace DATACONNECTION
         public const string LABEL_DATE = "Date :";
         public const string LABEL_SIZE = "Size :";
         public const string LABEL_CHECK_VERSION_AT_LOGON = "Check for updates at logon";
-        public const string LABEL_RECEIVE_ERROR = "Could not receive the update information.";
+        public const string LABEL_RECEIVE_ERROR = "Receive error";
 
         // 状態
         public const string STATUS_RECEIVING = "Receiving...";
@@ -126,7 +126,7 @@ namespace DATACONNECTION
         public const string ERROR_CONNECTION_BUSY = "The splicer is busy with another transfer. Try again later.";
         public const string ERROR_USB_CONNECTION = "USB communication error. Check the USB connection.";
         public const string ERROR_NETWORK_CONNECTION = "Could not connect to the update server. Check the network connection.";
-        public const string ERROR_DIFFERENT_MODEL = "The data is for a different splicer model.";
+        public const string ERROR_DIFFERENT_MODEL = "This function is not available for the connected splicer model.";
         public const string ERROR_REQUEST_UPGRADE_MODE = "The splicer could not change to upgrade mode.";
         public const string ERROR_FAILED_UPGRADING_FIRMWARE = "The firmware upgrade failed.";
         public const string ERROR_FILE_DOWNLOAD = "The file could not be downloaded.";
