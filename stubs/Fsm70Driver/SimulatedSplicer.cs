@@ -5,6 +5,10 @@
 // Seed file: one record a line, "NAME ID=value|ID=value|..."; lines starting with '#' are comments.
 //   INF          the fields =INF answers (MODELNAME, FIRMVER, SERNUM, LICENSEDAREA, BOARDVER)
 //   DETAIL-a-b   ?GETDETAIL|a|b|ID answers the value of ID (the FPL model name: DETAIL-7-0 FPL785122=...)
+//   SPL-n HEAT-n UTY   settings records: %SPL-n|ID|... reads them, #SPL-n|ID=value|... writes them
+//   MEM-n        memory records 1..n: =MEM|COUNT, =MEM|DATA-n
+//   NAME-a..b    the same fields for records a to b; a later line changes only the fields it names
+//   SECRET size hex, FLUID size hex   the configuration blocks: the hex bytes repeated to size bytes
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -16,8 +20,10 @@ namespace Fsm70
 {
     internal sealed unsafe class SimulatedSplicer
     {
-        static readonly byte[] Nak = { 13, 10, 21 };
+        static readonly byte[] Ack = { 13, 10, 6 }, Nak = { 13, 10, 21 };
         readonly Dictionary<string, Dictionary<string, string>> records = new Dictionary<string, Dictionary<string, string>>();
+        readonly Dictionary<string, byte[]> blocks = new Dictionary<string, byte[]>();
+        string pendingBlock;
         int frame;
         bool upgrade;
 
@@ -27,12 +33,28 @@ namespace Fsm70
             {
                 string[] w = line.Split(new[] { ' ' }, 2);
                 if (line.StartsWith("#") || w.Length < 2) continue;
-                foreach (string field in w[1].Split('|'))
+                string[] arg = w[1].Split(' ');
+                if (w[0] == "SECRET" || w[0] == "FLUID")
                 {
-                    string[] kv = field.Split(new[] { '=' }, 2);
-                    Record(w[0])[kv[0]] = kv[1];
+                    byte[] hex = Enumerable.Range(0, arg[1].Length / 2).Select(i => Convert.ToByte(arg[1].Substring(i * 2, 2), 16)).ToArray();
+                    blocks[w[0]] = Enumerable.Range(0, int.Parse(arg[0])).Select(i => hex[i % hex.Length]).ToArray();
                 }
+                else
+                    foreach (string name in Names(w[0]))
+                        foreach (string field in w[1].Split('|'))
+                        {
+                            string[] kv = field.Split(new[] { '=' }, 2);
+                            Record(name)[kv[0]] = kv[1];
+                        }
             }
+        }
+
+        static IEnumerable<string> Names(string name)
+        {
+            Match m = Regex.Match(name, @"^(.+-)(\d+)\.\.(\d+)$");
+            if (!m.Success) return new[] { name };
+            int first = int.Parse(m.Groups[2].Value);
+            return Enumerable.Range(first, int.Parse(m.Groups[3].Value) - first + 1).Select(n => m.Groups[1].Value + n);
         }
 
         Dictionary<string, string> Record(string name)
@@ -48,6 +70,12 @@ namespace Fsm70
         public byte[] Receive(byte[] data)
         {
             if (upgrade) return null;
+            if (pendingBlock != null)
+            {
+                blocks[pendingBlock] = data;
+                pendingBlock = null;
+                return null;
+            }
             string text = Encoding.UTF8.GetString(data).TrimEnd('\0', '\r', '\n');
             return text.Length == 0 || text.Any(c => c < ' ') ? null : Command(text, text.Split('|'));
         }
@@ -55,10 +83,32 @@ namespace Fsm70
         byte[] Command(string text, string[] p)
         {
             Dictionary<string, string> r;
+            byte[] block;
+            Match m = Regex.Match(p[0], @"^([%#])(SPL|HEAT|UTY)0?(-\d+)?$");
+            if (m.Success)
+            {
+                if (!records.TryGetValue(m.Groups[2].Value + m.Groups[3].Value, out r)) return Nak;
+                if (m.Groups[1].Value == "%") return Fields(p[0], r, p.Skip(1));
+                string[][] set = p.Skip(1).Select(f => f.Split(new[] { '=' }, 2)).ToArray();
+                if (!set.All(kv => kv.Length == 2 && r.ContainsKey(kv[0]))) return Nak;
+                foreach (string[] kv in set) r[kv[0]] = kv[1];
+                return Ack;
+            }
             switch (p[0])
             {
                 case "=INF":
                     return Fields(p[0], Record("INF"), p.Skip(1));
+                case "=MEM":
+                    if (text == "=MEM|COUNT") return Text(text + "=" + records.Keys.Count(k => k.StartsWith("MEM-")));
+                    return p.Length == 2 && p[1].StartsWith("DATA-") && records.TryGetValue("MEM" + p[1].Substring(4), out r) ? Fields(text, r, r.Keys) : Nak;
+                case "?GETCONFIGURATIONSECRET":
+                case "?GETCONFIGURATIONFLUID":
+                    return blocks.TryGetValue(p[0].Substring(17), out block) ? (byte[])block.Clone() : Nak;
+                case "?SETCONFIGURATIONSECRET":
+                case "?SETCONFIGURATIONFLUID":
+                    if (!blocks.ContainsKey(p[0].Substring(17))) return Nak;
+                    pendingBlock = p[0].Substring(17);
+                    return new byte[] { 6 };
                 case "?GETDETAIL":
                     return p.Length == 4 && records.TryGetValue("DETAIL-" + p[1] + "-" + p[2], out r) && r.ContainsKey(p[3]) ? Text(r[p[3]]) : Nak;
             }
