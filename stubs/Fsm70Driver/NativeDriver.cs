@@ -3,6 +3,7 @@
 // end of the cable is the simulated splicer (SimulatedSplicer.cs), plugged in while the environment
 // variable FSM70_SPLICER_SEED names its seed file. Replies are whole messages: a read takes the
 // next one (up to the buffer size) and waits up to its timeout for it (0 or less: no limit).
+// Transfers return 0 when done (BytesRead/BytesSent give the counts), -1 with ErrorCode set when not.
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
@@ -111,8 +112,8 @@ namespace Fsm70
                 Marshal.Copy((IntPtr)buf, data, 0, size);
                 byte[] reply = splicer.Receive(data);
                 if (reply != null) { Pipe.Enqueue(reply); Monitor.PulseAll(Sync); }
-                ErrorCode = 0;
-                return BytesSent = size;
+                BytesSent = size;
+                return ErrorCode = 0;
             }
         }
 
@@ -131,8 +132,8 @@ namespace Fsm70
                 if (!plugged || Pipe.Count == 0) { ErrorCode = plugged ? ERROR_TIMEOUT : ERROR_NO_DEVICE; return -1; }
                 byte[] reply = Pipe.Dequeue();
                 Marshal.Copy(reply, 0, (IntPtr)buf, Math.Min(size, reply.Length));
-                ErrorCode = 0;
-                return BytesRead = Math.Min(size, reply.Length);
+                BytesRead = Math.Min(size, reply.Length);
+                return ErrorCode = 0;
             }
         }
 
