@@ -3,7 +3,7 @@ Imports System.Threading
 ''' <summary>
 ''' The transfers and the lock under UsbFsm70ServerClass. The driver under UsbCoreClass is one per
 ''' process, so the status, the lock and the drain buffer are shared by every instance. A transfer
-''' status of 0 means done; any other status is stored in ErrorCode.
+''' returns 0 when done; on failure ErrorCode takes the driver's error (1 no device, 2 timeout).
 ''' </summary>
 Public Class UsbFuncsClass
     Const DEFAULT_BUF_SIZE As Integer = 615432
@@ -20,7 +20,8 @@ Public Class UsbFuncsClass
     End Sub
 
     ''' <summary>
-    ''' A timeout of 0 (the default of ReceiveText, ReceiveBinary and Read) waits without limit.
+    ''' A timeout of 0 (the default of ReceiveText, ReceiveBinary and Read) waits without limit, as
+    ''' the driver's transfers do.
     ''' </summary>
     Public Function MutexWaitOne(timeout As Integer) As Boolean
         Return UsbMutex.WaitOne(If(timeout = 0, Threading.Timeout.Infinite, timeout))
@@ -66,7 +67,7 @@ Public Class UsbFuncsClass
     End Function
 
     Private Function Status(e As Fsm70ErrorReturnType, ret As Integer, throwOnError As Boolean) As Integer
-        e.ErrorCode = ret
+        e.ErrorCode = If(ret = 0, 0, UsbCom.GetLastError())
         If ret <> 0 And throwOnError Then
             Throw New IO.IOException("USB transfer failed with status " & ret)
         End If

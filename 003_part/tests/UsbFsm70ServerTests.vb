@@ -20,13 +20,21 @@ Public Class UsbFsm70ServerTests
     End Sub
 
     <Fact> Sub CommandRepliesAndHints()
-        Assert.False(Server.Command("ACKCMD"))
+        Assert.False(Server.Command("#SPL-1|ARCPOWER=100"))
         Assert.Equal("", Server.GetErrorHint)
         Assert.True(Server.Command("!BPSLC|" & New String("0"c, 40)))
         Assert.Equal("Received NAK after Sending the Command", Server.GetErrorHint)
         Assert.True(Server.Command("=INF|MODELNAME"))
         Assert.Equal("Received Unknown Response after Sending the Command", Server.GetErrorHint)
-        Assert.Equal("=INF|MODELNAME=FSM-31S|SERNUM=12345", Server.CommandAndReceiveText("=INF|MODELNAME|SERNUM"))
+        Assert.Equal("=INF|MODELNAME=31S|SERNUM=31S00012345", Server.CommandAndReceiveText("=INF|MODELNAME|SERNUM"))
+    End Sub
+
+    <Fact> Sub BinaryBlockSentAndReceivedBack()
+        Dim block = New Byte() {1, 2, 3, 250}
+        Assert.Equal(0, Server.SendText("?SETCONFIGURATIONSECRET", 1000))
+        Assert.Equal(New Byte() {6}, Server.ReceiveBinary(1000))
+        Assert.Equal(0, Server.SendBinary(block, block.Length, 1000))
+        Assert.Equal(block, Server.CommandAndReceiveBinary("?GETCONFIGURATIONSECRET"))
     End Sub
 
     <Fact> Sub LockHeldByAnotherThreadGivesErrorStatus4()
@@ -55,7 +63,10 @@ Public Class UsbFsm70ServerTests
 
     <Fact> Sub VideoStreamsFramesUntilStopped()
         Dim frames = 0, ended = False
-        AddHandler Server.ImageReceived, Sub(bmp) Interlocked.Increment(frames)
+        AddHandler Server.ImageReceived, Sub(bmp)
+                                          Interlocked.Increment(frames)
+                                          bmp.Dispose()
+                                      End Sub
         AddHandler Server.LiveVideoTerminated, Sub() ended = True
         Server.StartVideo()
         WaitFor(Function() frames >= 3)

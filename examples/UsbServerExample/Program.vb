@@ -14,7 +14,10 @@ Module Program
         Console.WriteLine("refused: " & server.GetErrorHint)
 
         Dim frames = 0
-        AddHandler server.ImageReceived, Sub(bmp) Interlocked.Increment(frames)
+        AddHandler server.ImageReceived, Sub(bmp)
+                                          Interlocked.Increment(frames)
+                                          bmp.Dispose()
+                                      End Sub
         server.StartVideo()
         Thread.Sleep(1000)
         server.StopVideo()
