@@ -276,7 +276,7 @@ namespace DATACONNECTION
             // thrown as IOException so both failures share one message.
             if (!File.Exists(XMLTag.FILE_NAME))
             {
-                string orgfile = FileIO.APPLICATION_DIRECTORY + "\\" + Path.GetFileName(XMLTag.FILE_NAME);
+                string orgfile = Path.Combine(FileIO.APPLICATION_DIRECTORY, Path.GetFileName(XMLTag.FILE_NAME));
                 try
                 {
                     if (!File.Exists(orgfile))

@@ -1,1 +1,0 @@
-namespace DATACONNECTION { public class ParameterDefinition {} }
