@@ -1,5 +1,9 @@
 using System.IO;
+using System.Runtime.CompilerServices;
 using System.Text;
+
+// The tests reach the program's internal classes (FsmParam, XMLTag...).
+[assembly: InternalsVisibleTo("DataConnection31.Tests")]
 
 namespace DATACONNECTION
 {
