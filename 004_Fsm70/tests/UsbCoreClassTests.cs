@@ -5,6 +5,8 @@ using Xunit;
 
 public class UsbCoreClassTests
 {
+    static readonly string Seed = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed-31S.txt");
+
     static UsbCoreClass Open(string seed)
     {
         Environment.SetEnvironmentVariable("FSM70_SPLICER_SEED", seed);
@@ -29,7 +31,7 @@ public class UsbCoreClassTests
         using (ManualResetEvent attached = new ManualResetEvent(false))
         {
             usb.Attached += () => attached.Set();
-            Environment.SetEnvironmentVariable("FSM70_SPLICER_SEED", "seed-31S.txt");
+            Environment.SetEnvironmentVariable("FSM70_SPLICER_SEED", Seed);
             Assert.False(usb.ReinitDriver(IntPtr.Zero));
             Assert.True(attached.WaitOne(3000));
         }
@@ -38,7 +40,7 @@ public class UsbCoreClassTests
     [Fact]
     public void StreamingDeliversFramesUntilStopped()
     {
-        using (UsbCoreClass usb = Open("seed-31S.txt"))
+        using (UsbCoreClass usb = Open(Seed))
         using (ManualResetEvent attached = new ManualResetEvent(false), frames = new ManualResetEvent(false), ended = new ManualResetEvent(false))
         {
             int count = 0;
