@@ -16,5 +16,7 @@ namespace DATACONNECTION
         }
         public static EnUserType userType_;
         public static bool isDoingUpgrade = false;
+        // -- Working folder (ini, parameter definitions, error logs)
+        public static string workDir_ = FileIO.PATH;
     }
 }

@@ -342,7 +342,7 @@ namespace DATACONNECTION
         void InstructionToolStripMenuItem_Click(object sender, EventArgs e)
         {
             string reDir = Path.GetDirectoryName(Application.ExecutablePath);
-            string manualPath = reDir + @"\" + FsmText.INSTRUCTION_MANUAL_NAME;
+            string manualPath = Path.Combine(reDir, FsmText.INSTRUCTION_MANUAL_NAME);
             if (File.Exists(manualPath))
             {
                 System.Diagnostics.Process.Start(manualPath);

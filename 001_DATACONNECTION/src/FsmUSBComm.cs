@@ -55,7 +55,6 @@ namespace DATACONNECTION
         /// <summary>
         /// アタッチ・デタッチイベントを分散させるためのアイテムです。
         /// </summary>
-        public delegate void DelUsbAttach(Boolean isAttached);
         public static DelUsbAttach AttachUsbOnNormalMode;
         public static DelUsbAttach AttachUsbOnPcugMode;
         public static DelUsbAttach AttachUsbFirst;
@@ -64,7 +63,6 @@ namespace DATACONNECTION
         /// <summary>
         /// データ転送フォーム起動時にビデオのストリーミングを停止させるためのアイテムです。
         /// </summary>
-        public delegate bool DelUsbTransfer();
         public static DelUsbTransfer transferUSB;
         static readonly object transferLock = new object();
 
@@ -490,7 +488,7 @@ namespace DATACONNECTION
         /// <param name="text"></param>
         /// <param name="timeout"></param>
         /// <returns></returns>
-        public static string SendTextAndReceiveText(string text, int timeout, int receivewait=0)
+        public static string SendTextAndReceiveText(string text, int timeout = USB_DEFAULT_TIMEOUT, int receivewait=0)
         {
             string response;
             lock (UsbLock)

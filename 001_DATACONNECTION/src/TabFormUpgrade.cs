@@ -512,7 +512,7 @@ namespace DATACONNECTION {
         private bool StartAutoUpdate() {
             WriteOutIniFileForUpdate();
             System.Diagnostics.Process autoUpdate = new System.Diagnostics.Process();
-            autoUpdate.StartInfo.FileName = Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath) + @"\" + EXEC_AUTO_UPDATE;
+            autoUpdate.StartInfo.FileName = Path.Combine(Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath), EXEC_AUTO_UPDATE);
             if (!File.Exists(autoUpdate.StartInfo.FileName))
                 return true;
             autoUpdate.StartInfo.Arguments = @"C:\Elnozo\31Series\DataConnection\fsmdc.ini autoupdate";
@@ -955,7 +955,7 @@ namespace DATACONNECTION {
 
 
             System.Diagnostics.Process createShortcutProcess = new System.Diagnostics.Process();
-            createShortcutProcess.StartInfo.FileName = Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath) + @"\" + EXEC_CREATE_SHORTCUT;
+            createShortcutProcess.StartInfo.FileName = Path.Combine(Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath), EXEC_CREATE_SHORTCUT);
             createShortcutProcess.StartInfo.Arguments = "\"" + pathOfStartup + "\" \"" + SHORTCUT_NAME + "\" \"" + Application.ExecutablePath + "\" \"" + (isCreateShortcut ? "true" : "false") + "\"";
             if (isWindows6_x)
                 createShortcutProcess.StartInfo.Verb = OPTION_RUNAS;

@@ -1,1 +1,0 @@
-namespace DATACONNECTION { class IndexPanel {} }

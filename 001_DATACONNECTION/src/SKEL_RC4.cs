@@ -1,1 +1,0 @@
-namespace Usb30 { static class RC4 {} }

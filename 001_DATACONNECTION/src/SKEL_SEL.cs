@@ -1,1 +1,0 @@
-namespace Usb30Library { static class SELNODORFileHandler {} }
