@@ -85,6 +85,9 @@ namespace DATACONNECTION
         // Grid Cell Information
 		private string preValue_;
 
+        // Set while CellValidating ends the edit, which validates the cell again
+		private bool isValidating_;
+
         // Data Index
 		private int startOfData;
 		private int endOfData;
@@ -292,7 +295,7 @@ namespace DATACONNECTION
             }
             // Appends the count straight onto the FIBERTYPE value. For example,
             // "FIBERTYPE=SM|FIBERCOUNT=12" becomes "FIBERTYPE=SM12|FIBERCOUNT=12". The upload path
-            // strips one trailing digit for 41R.
+            // strips the trailing digits for 41R.
             return Regex.Replace(parameterString, @"FIBERTYPE=([^\|]*)", "FIBERTYPE=${1}" + fiberCount);
         }
 
@@ -447,9 +450,9 @@ namespace DATACONNECTION
                         // SM units select fiber type create SingleMode and Multimode [2014.01.30]
                         if (modelName_ == "41R" && definition.identifier == ID_FIBERTYPE)
                         {
-                            // On 41R the trailing digit (the fiber count added at download) is
+                            // On 41R the trailing digits (the fiber count added at download) are
                             // removed before sending.
-                            param += "|" + definition.identifier + "=" + Regex.Replace(definition.ReplaceTextToCommand((string)cell.Value, targetModeName), @"\d$", "");
+                            param += "|" + definition.identifier + "=" + Regex.Replace(definition.ReplaceTextToCommand((string)cell.Value, targetModeName), @"\d+$", "");
                         }
                         else
                         {
@@ -2443,6 +2446,8 @@ namespace DATACONNECTION
             DGridViewSettings.AllowUserToDeleteRows = false;
             DGridViewSettings.AllowUserToResizeRows = false;
             DGridViewSettings.AllowUserToResizeColumns = false;
+            // Its own binding context: one made later, on the first list's items, rebinds the grid and moves the current cell
+            DGridViewSettings.BindingContext = new BindingContext();
             SetBackgroundWorker();
 
             // set Events
@@ -2497,7 +2502,7 @@ namespace DATACONNECTION
         private void DGridViewSettings_CellValidating(object sender, DataGridViewCellValidatingEventArgs e)
         {
             // Exit
-            if (IsMemoryData) { return; }
+            if (IsMemoryData || isValidating_) { return; }
 
             // Get current index
             int row = e.RowIndex;                   /* Row No.  */
@@ -2507,7 +2512,9 @@ namespace DATACONNECTION
             ParameterDefinition definition = parameterCollection[row].definition;
 
             // finish EDIT mode
+            isValidating_ = true;
             DGridViewSettings.EndEdit();
+            isValidating_ = false;
 
             // Get current index
             if (DGridViewSettings[col, row].Value == null) { return; }
@@ -2539,6 +2546,8 @@ namespace DATACONNECTION
             {
                 FsmText.ShowErrorMessage(FsmText.ERROR_STRING_LENGTH(maxChar));
                 DGridViewSettings[col, row].Value = preValue_;
+                // the edit that called this handler would otherwise store the refused text again
+                e.Cancel = true;
             }
         }
 
