@@ -2446,7 +2446,8 @@ namespace DATACONNECTION
             DGridViewSettings.AllowUserToDeleteRows = false;
             DGridViewSettings.AllowUserToResizeRows = false;
             DGridViewSettings.AllowUserToResizeColumns = false;
-            // Its own binding context: one made later, on the first list's items, rebinds the grid and moves the current cell
+            // Its own binding context: one made later, for the first list cell's items, would rebind
+            // the grid and move the current cell away from the cell being edited
             DGridViewSettings.BindingContext = new BindingContext();
             SetBackgroundWorker();
 
