@@ -53,6 +53,7 @@ public class ParameterDefinitionTests
         Assert.Equal(r31, Groups(FsmParam.parametersTable41R));
         Assert.True(FsmParam.CheckNewDefinition("31S", "V1.01"));
         Assert.False(FsmParam.CheckNewDefinition("41R", "V1.00"));
+        Define(); // the shipped definitions again for the tests after this one
     }
 
     [Fact]
