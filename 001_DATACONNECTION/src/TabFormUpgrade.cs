@@ -296,7 +296,7 @@ namespace DATACONNECTION {
                     if (FsmText.ShowQuestionMessage(FsmText.MESSAGE_UPDATE_ITSSELF, FsmText.MESSAGE_NEW_PC_APPLICATION_FOUND))
                     {
                         RenewStatus(EnUpgradeState.STATE_UPDATE_PC_SOFTWARE);
-                        UpdatePcSoftware();
+                        if (UpdatePcSoftware()) return; // 閉じたメインウィンドウの後でメッセージを処理しない(DoEventsが終了を消す)
                     }
                 }
             }
@@ -481,6 +481,7 @@ namespace DATACONNECTION {
 
             if (StartAutoUpdate()) {
                 FsmText.ShowInformationMessage(FsmText.MESSAGE_UPDATE_CANCELED, "Data Connection");
+                RenewStatus(EnUpgradeState.STATE_IDLE);
                 if (isStartUp) {
                     CloseMainForm();
                 }
@@ -515,7 +516,7 @@ namespace DATACONNECTION {
             autoUpdate.StartInfo.FileName = Path.Combine(Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath), EXEC_AUTO_UPDATE);
             if (!File.Exists(autoUpdate.StartInfo.FileName))
                 return true;
-            autoUpdate.StartInfo.Arguments = @"C:\Elnozo\31Series\DataConnection\fsmdc.ini autoupdate";
+            autoUpdate.StartInfo.Arguments = @"""C:\Elnozo\31Series\DataConnection\fsmdc.ini"" autoupdate";
             if (isWindows6_x)
                 autoUpdate.StartInfo.Verb = OPTION_RUNAS;
             try {
@@ -564,7 +565,6 @@ namespace DATACONNECTION {
                 IniFile.cancelDate.value = VersionManager.latestPcSoftware.date;
                 RenewStatus(EnUpgradeState.STATE_UPDATE_PC_SOFTWARE);
                 if (UpdatePcSoftware()) {
-                    RenewStatus(EnUpgradeState.STATE_IDLE);
                     return;
                 }
                 RenewStatus(EnUpgradeState.STATE_CHECKING);
