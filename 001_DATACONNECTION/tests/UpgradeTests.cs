@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
@@ -7,6 +8,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
+using System.Runtime.ExceptionServices;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
@@ -31,7 +33,44 @@ public class UpgradeTests : IDisposable
     static Func<string, DialogResult> answer;
     static string fileToOpen;
 
-    static UpgradeTests() { new Thread(Watch) { IsBackground = true }.Start(); }
+    // and one thread for all forms: the program's static timers stay with the thread that ran them
+    static readonly BlockingCollection<Action> ui = new BlockingCollection<Action>();
+
+    static UpgradeTests()
+    {
+        new Thread(Watch) { IsBackground = true }.Start();
+        new Thread(() => { foreach (Action test in ui.GetConsumingEnumerable()) test(); }) { IsBackground = true }.Start();
+    }
+
+    /// <summary>As on the thread of Application.Run, downloads and workers report back to the forms'
+    /// thread. (Mono's own context for it reports to the first thread that made a control, which
+    /// may be another test's.)</summary>
+    sealed class UiContext : SynchronizationContext
+    {
+        readonly Control control = new Control();
+        public UiContext() { control.CreateControl(); }
+        public override void Post(SendOrPostCallback d, object state) { control.BeginInvoke(d, state); }
+        public override void Send(SendOrPostCallback d, object state) { control.Invoke(d, state); }
+    }
+
+    static void OnUi(Action test)
+    {
+        Exception error = null;
+        using (ManualResetEvent done = new ManualResetEvent(false))
+        {
+            ui.Add(() =>
+            {
+                bool auto = WindowsFormsSynchronizationContext.AutoInstall;
+                WindowsFormsSynchronizationContext.AutoInstall = false;
+                if (!(SynchronizationContext.Current is UiContext)) SynchronizationContext.SetSynchronizationContext(new UiContext());
+                try { test(); } catch (Exception e) { error = e; }
+                WindowsFormsSynchronizationContext.AutoInstall = auto;
+                done.Set();
+            });
+            done.WaitOne();
+        }
+        if (error != null) ExceptionDispatchInfo.Capture(error).Throw();
+    }
 
     public UpgradeTests()
     {
@@ -176,7 +215,7 @@ public class UpgradeTests : IDisposable
     }
 
     [Fact]
-    public void CheckUpdateShowsTheLatestFirmwareOrTheNetworkError()
+    public void CheckUpdateShowsTheLatestFirmwareOrTheNetworkError() => OnUi(() =>
     {
         using (TabFormUpgrade form = UpdateTab())
         {
@@ -193,10 +232,10 @@ public class UpgradeTests : IDisposable
             Pump(500);
             Assert.Equal(FsmText.LABEL_RECEIVE_ERROR, Text(form, "lblDate"));
         }
-    }
+    });
 
     [Fact]
-    public void DownloadAndUpgradeWritesTheNewFirmwareThroughUpgradeMode()
+    public void DownloadAndUpgradeWritesTheNewFirmwareThroughUpgradeMode() => OnUi(() =>
     {
         using (FormMain main = Start("download"))
         {
@@ -208,11 +247,12 @@ public class UpgradeTests : IDisposable
 
             Click(main, "btnDownloadAndUpgrade");
             Until(() => Said(FsmText.MESSAGE_COMPARE_VERSION("01.100", "01.100")));
+            main.Close(); // as the user closes it: the splicer is let go
         }
-    }
+    });
 
     [Fact]
-    public void UpgradeFromFileRefusesDamagedAndOlderFilesAndWritesANewerOne()
+    public void UpgradeFromFileRefusesDamagedAndOlderFilesAndWritesANewerOne() => OnUi(() =>
     {
         Make("--firmware 00.900");
         Make("--firmware 01.200");
@@ -230,11 +270,12 @@ public class UpgradeTests : IDisposable
                 Until(() => Said(file[1]));
             }
             Until(() => FsmUSBComm.isReady && !FsmUSBComm.isUpgradeMode && FsmParam.firmVersion == "01.200");
+            main.Close(); // as the user closes it: the splicer is let go
         }
-    }
+    });
 
     [Fact]
-    public void SplicerAttachedInUpgradeModeShowsThatStatusWithModelAndVersion()
+    public void SplicerAttachedInUpgradeModeShowsThatStatusWithModelAndVersion() => OnUi(() =>
     {
         using (FormMain main = Start("upgrade-mode", "FLASH 3AFFE0 01.000\nMODE UPGRADE\n"))
         {
@@ -248,8 +289,9 @@ public class UpgradeTests : IDisposable
             Assert.Equal("SELNODOR-GS-006", pcug.currentFirmware.modelName);
             Assert.Equal("01.000", pcug.currentFirmware.version);
             Assert.True(FsmParam.Is31S());
+            main.Close(); // as the user closes it: the splicer is let go
         }
-    }
+    });
 
     // Started as the real program (beside it lies CreateShortcut.exe): with "check version at logon"
     // on, the start makes the startup shortcut; the StartupCheck start checks the server and, with
@@ -274,7 +316,7 @@ public class UpgradeTests : IDisposable
     }
 
     [Fact]
-    public void NewerPcSoftwareWritesTheUpdateSectionAndTheNextStartCleansUp()
+    public void NewerPcSoftwareWritesTheUpdateSectionAndTheNextStartCleansUp() => OnUi(() =>
     {
         Make("--pc 9.0.0.0");
         answer = text => text == FsmText.MESSAGE_UPDATE_ITSSELF ? DialogResult.Yes : DialogResult.OK;
@@ -292,13 +334,13 @@ public class UpgradeTests : IDisposable
         string leftover = Path.Combine(FileIO.PATH + @"\", "DataConnection31.exe.selnodor"); // where AutoUpdate.exe puts it
         Directory.CreateDirectory(Path.GetDirectoryName(leftover));
         File.WriteAllText(leftover, "");
-        using (Start()) { }
+        Start().Close();
         Assert.False(File.Exists(leftover));
         Assert.DoesNotContain("[autoupdate]", File.ReadAllText(Ini));
-    }
+    });
 
     [Fact]
-    public void ClosingIsRefusedWhileAnUpgradeRuns()
+    public void ClosingIsRefusedWhileAnUpgradeRuns() => OnUi(() =>
     {
         using (FormMain main = Start("close"))
         {
@@ -314,11 +356,12 @@ public class UpgradeTests : IDisposable
             Until(() => Said(FsmText.MESSAGE_UPDATE_SUCCEED_AND_RESTART) && FsmUSBComm.isReady && FsmParam.firmVersion == "01.100");
             Assert.True(Said(FsmText.MESSAGE_UPGRADING));
             Assert.False(main.IsDisposed);
+            main.Close(); // as the user closes it: the splicer is let go
         }
-    }
+    });
 
     [Fact]
-    public void UnexpectedExceptionWritesAnEncryptedLogAndSaysSo()
+    public void UnexpectedExceptionWritesAnEncryptedLogAndSaysSo() => OnUi(() =>
     {
         using (FormMain main = Start())
         {
@@ -326,6 +369,7 @@ public class UpgradeTests : IDisposable
             main.Paint += (s, e) => { if (!thrown) { thrown = true; throw new InvalidOperationException("painted wrong"); } };
             main.Invalidate();
             Until(() => Said(FsmText.ERROR_UNEXPECTED));
+            main.Close(); // as the user closes it: the splicer is let go
         }
         string prefix = CurrentConfig.workDir_ + @"\ErrorLog\";
         string log = Directory.GetFiles(Base).Where(f => Path.GetFileName(f).StartsWith(prefix)).OrderBy(File.GetLastWriteTime).Last();
@@ -334,20 +378,21 @@ public class UpgradeTests : IDisposable
         string report = Encoding.Unicode.GetString(Usb30.RC4.Encrypt(Encoding.ASCII.GetBytes("F12883A0"), encrypted));
         Assert.StartsWith("[ErrorLog]", report);
         Assert.Contains("Message: painted wrong", report);
-    }
+    });
 
     // The manual is looked for beside the executable (here the test host's, where none lies): the
     // menu item then does nothing.
     [Fact]
-    public void InstructionWithoutAManualDoesNothing()
+    public void InstructionWithoutAManualDoesNothing() => OnUi(() =>
     {
         using (FormMain main = Start())
         {
             main.Controls.OfType<MenuStrip>().Single().Items.Cast<ToolStripMenuItem>().Single().DropDownItems[0].PerformClick();
             for (int i = 0; i < 10; i++) { Application.DoEvents(); Thread.Sleep(50); }
             lock (messages) Assert.Empty(messages);
+            main.Close(); // as the user closes it: the splicer is let go
         }
-    }
+    });
 
     static string Xml(string entries) { return "<UpdateInformation xmlns=\"elnozo\">" + entries + "</UpdateInformation>"; }
 
@@ -403,7 +448,7 @@ public class UpgradeTests : IDisposable
     }
 
     [Fact]
-    public void FirmwareFileSectionsMustLieInsideTheFile()
+    public void FirmwareFileSectionsMustLieInsideTheFile() => OnUi(() =>
     {
         TabFormUpgrade form = new TabFormUpgrade(tab => { }, () => { });
         MethodInfo extract = typeof(TabFormUpgrade).GetMethod("ExtractAndLoadData", BindingFlags.NonPublic | BindingFlags.Instance);
@@ -421,5 +466,5 @@ public class UpgradeTests : IDisposable
         Assert.True(load(Pack(Image(2, 80, 16))));  // table cut short
         Assert.True(load(Pack(new byte[20])));      // no table
         Assert.True(load(new byte[] { 0, 0, 1, 2, 3 })); // no gzip
-    }
+    });
 }
