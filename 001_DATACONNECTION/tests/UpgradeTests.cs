@@ -183,7 +183,8 @@ public class UpgradeTests : IDisposable
 
     /// <summary>The program started as the user starts it, with the Update tab in front; with a seed
     /// (the 31S one plus extra lines, under its own name so the stand-in starts afresh) the splicer
-    /// is plugged in and the start waits until it is ready.</summary>
+    /// is plugged in and the start waits until it is ready. Tests close it as the user does, which
+    /// lets the splicer go.</summary>
     static FormMain Start(string name = null, string extra = "")
     {
         if (name != null)
@@ -247,7 +248,7 @@ public class UpgradeTests : IDisposable
 
             Click(main, "btnDownloadAndUpgrade");
             Until(() => Said(FsmText.MESSAGE_COMPARE_VERSION("01.100", "01.100")));
-            main.Close(); // as the user closes it: the splicer is let go
+            main.Close();
         }
     });
 
@@ -270,7 +271,7 @@ public class UpgradeTests : IDisposable
                 Until(() => Said(file[1]));
             }
             Until(() => FsmUSBComm.isReady && !FsmUSBComm.isUpgradeMode && FsmParam.firmVersion == "01.200");
-            main.Close(); // as the user closes it: the splicer is let go
+            main.Close();
         }
     });
 
@@ -289,7 +290,7 @@ public class UpgradeTests : IDisposable
             Assert.Equal("SELNODOR-GS-006", pcug.currentFirmware.modelName);
             Assert.Equal("01.000", pcug.currentFirmware.version);
             Assert.True(FsmParam.Is31S());
-            main.Close(); // as the user closes it: the splicer is let go
+            main.Close();
         }
     });
 
@@ -356,7 +357,7 @@ public class UpgradeTests : IDisposable
             Until(() => Said(FsmText.MESSAGE_UPDATE_SUCCEED_AND_RESTART) && FsmUSBComm.isReady && FsmParam.firmVersion == "01.100");
             Assert.True(Said(FsmText.MESSAGE_UPGRADING));
             Assert.False(main.IsDisposed);
-            main.Close(); // as the user closes it: the splicer is let go
+            main.Close();
         }
     });
 
@@ -369,7 +370,7 @@ public class UpgradeTests : IDisposable
             main.Paint += (s, e) => { if (!thrown) { thrown = true; throw new InvalidOperationException("painted wrong"); } };
             main.Invalidate();
             Until(() => Said(FsmText.ERROR_UNEXPECTED));
-            main.Close(); // as the user closes it: the splicer is let go
+            main.Close();
         }
         string prefix = CurrentConfig.workDir_ + @"\ErrorLog\";
         string log = Directory.GetFiles(Base).Where(f => Path.GetFileName(f).StartsWith(prefix)).OrderBy(File.GetLastWriteTime).Last();
@@ -390,7 +391,7 @@ public class UpgradeTests : IDisposable
             main.Controls.OfType<MenuStrip>().Single().Items.Cast<ToolStripMenuItem>().Single().DropDownItems[0].PerformClick();
             for (int i = 0; i < 10; i++) { Application.DoEvents(); Thread.Sleep(50); }
             lock (messages) Assert.Empty(messages);
-            main.Close(); // as the user closes it: the splicer is let go
+            main.Close();
         }
     });
 
