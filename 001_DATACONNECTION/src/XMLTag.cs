@@ -5,6 +5,7 @@ using System.Text;
 // The tests reach the program's internal classes (FsmParam, XMLTag...).
 [assembly: InternalsVisibleTo("DataConnection31.Tests")]
 [assembly: InternalsVisibleTo("DataConnection31.JobTests")]
+[assembly: InternalsVisibleTo("DataConnection31.UpgradeTests")]
 
 namespace DATACONNECTION
 {

@@ -86,6 +86,7 @@ public class UpgradeTests : IDisposable
         server.Start();
         new Thread(Serve) { IsBackground = true }.Start();
         Directory.CreateDirectory(FileIO.PATH);
+        File.Copy(Path.Combine(Base, "ParameterDefinition.xml"), XMLTag.FILE_NAME, true);
         File.WriteAllText(Ini, "[fsmdc]\nServer=http://127.0.0.1:" + port + "\nUpdateInformation=/UpdateInformation31Series.xml\nCancelDate=9999\n");
         // forms of earlier tests are gone: their handlers leave the program's static delegates
         FsmUSBComm.AttachUsbOnNormalMode = FsmUSBComm.AttachUsbOnPcugMode = FsmUSBComm.AttachUsbFirst = null;
