@@ -16,7 +16,8 @@ using Xunit;
 // folder. Plug swaps the splicer at the cable end for a fresh stand-in splicer from a seed. A timer
 // on the program's thread answers each modal dialog in turn: a message box by the button named
 // (its text, or a dialog's title, is kept in Shown), a file, slider or date dialog by the answer
-// typed in and its OK. A Mono message box keeps its text in the field msgbox_text.
+// typed in and its OK. A Mono message box keeps its text in the field msgbox_text. Lines given
+// as extra are added to the seed (a later line changes only the fields it names).
 sealed class App
 {
     public static readonly string Dir = Path.Combine(Path.GetTempPath(), "dc-i4");
@@ -29,7 +30,7 @@ sealed class App
     DelUsbAttach normal, first, pcug;
     DelUsbTransfer transfer;
 
-    public static App Plug(string seed)
+    public static App Plug(string seed, string extra = "")
     {
         if (app == null)
         {
@@ -45,7 +46,7 @@ sealed class App
         }
         Directory.SetCurrentDirectory(Dir);
         string copy = Path.Combine(Dir, "seed" + plugs++ + ".txt");
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seeds", "seed-" + seed + ".txt"), copy);
+        File.WriteAllText(copy, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seeds", "seed-" + seed + ".txt")) + extra);
         app.On(() =>
         {
             // only this program's handlers (a FormMain built by another test may have added its own)
@@ -182,9 +183,10 @@ sealed class App
 
 public class MemoryTests
 {
+    // 41R: three ribbon records of 8, 2 and 6 fibers, the first row of each numbered.
     [Theory]
     [InlineData("31S", 3)]
-    [InlineData("41R", 8)]
+    [InlineData("41R", 16)]
     public void DownloadSaveLoadAndExcel(string seed, int rows)
     {
         App app = App.Plug(seed);

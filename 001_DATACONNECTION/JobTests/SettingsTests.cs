@@ -163,6 +163,73 @@ public class SettingsTests
         }
     }
 
+    // A row's values on a 31S, column by column.
+    static string Values(DataGridView g, string group, string id)
+    {
+        return string.Join(" ", Enumerable.Range(0, g.ColumnCount).Select(c => g[c, Row(FsmParam.parametersTable31S, group, id)].Value));
+    }
+
+    // A reset of No.1 swaps the list cells of its own column only (Mono's cell indexer inserts):
+    // each downloaded row holds one cell a column, and No.2-8 keep their alignment.
+    [Fact]
+    public void ResetLeavesTheOtherColumns()
+    {
+        App app = App.Plug("31S", "SPL-2..8 FIBERTYPE=SM|MODETITLE1=SM-AUTO|ALIGN=0\nSPL-3..5 ALIGN=1\n");
+        TabPageParameter spl = app.Page("SPL");
+        DataGridView sg = app.Grid(spl);
+        app.Range(spl, "1", "8");
+        app.Click(spl, "Download");
+        app.Wait(() => sg.ColumnCount == 8 && !FsmUSBComm.CheckTransfer());
+        Assert.All(app.On(() => sg.Rows.Cast<DataGridViewRow>().Select(r => r.Cells.Count).ToArray()), n => Assert.Equal(8, n));
+        app.Mouse(sg, 0, Row(FsmParam.parametersTable31S, "SPL", "FIBERTYPE"));
+        app.Choose(sg, "MM", "Yes");
+        app.Click(spl, "Upload", "Yes");
+        app.Wait(() => !FsmUSBComm.CheckTransfer());
+        app.Click(spl, "Download");
+        app.Wait(() => sg.ColumnCount == 8 && !FsmUSBComm.CheckTransfer());
+        Assert.Equal("CORE CORE CLAD CLAD CLAD CORE CORE CORE", app.On(() => Values(sg, "SPL", "ALIGN")));
+    }
+
+    const string Sleeves = "HEAT-3 SLEEVETYPE=40MMR|MODETITLE1=40mm RIBBON\nHEAT-4 SLEEVETYPE=15MMB|MODETITLE1=15mm\n";
+
+    // Heater upload of No.2-4 sends each record's own sleeve type.
+    [Fact]
+    public void HeaterUploadOfALaterRange()
+    {
+        App app = App.Plug("31S", Sleeves);
+        TabPageParameter heat = app.Page("HEAT");
+        DataGridView hg = app.Grid(heat);
+        app.Range(heat, "2", "4");
+        app.Click(heat, "Download");
+        app.Wait(() => hg.ColumnCount == 3 && !FsmUSBComm.CheckTransfer());
+        app.Click(heat, "Upload", "Yes");
+        app.Wait(() => !FsmUSBComm.CheckTransfer());
+        app.Click(heat, "Download");
+        app.Wait(() => hg.ColumnCount == 3 && !FsmUSBComm.CheckTransfer());
+        Assert.Equal("40MMS 40MMR 15MMB", app.On(() => Values(hg, "HEAT", "SLEEVETYPE")));
+    }
+
+    // Save All of No.3-4 out of a download of No.1-5 names and holds those two, and loads back.
+    [Fact]
+    public void SaveAllOfPartOfTheRange()
+    {
+        App app = App.Plug("31S", Sleeves);
+        TabPageParameter heat = app.Page("HEAT");
+        DataGridView hg = app.Grid(heat);
+        Control all = app.On(() => heat.Parent.Parent);
+        string f18 = Path.Combine(App.Dir, "part.f18");
+        app.Range(heat, "1", "5");
+        app.Click(heat, "Download");
+        app.Wait(() => hg.ColumnCount == 5 && !FsmUSBComm.CheckTransfer());
+        app.Range(heat, "3", "4");
+        app.Click(all, FsmText.BUTTON_SAVE_ALL, f18);
+        app.Wait(() => app.Shown.Contains(FsmText.MESSAGE_SUCCESS));
+        app.On(() => heat.ClearGrid());
+        app.Click(all, FsmText.BUTTON_OPEN_ALL, f18);
+        app.Wait(() => app.Shown.Count(m => m == FsmText.MESSAGE_SUCCESS) == 2);
+        Assert.Equal("No.3 No.4 40MMR 15MMB", app.On(() => string.Join(" ", hg.Columns.Cast<DataGridViewColumn>().Select(c => c.HeaderText)) + " " + Values(hg, "HEAT", "SLEEVETYPE")));
+    }
+
     [Fact]
     public void SetValuesTakesTheIdentifiersOfTheGroup()
     {

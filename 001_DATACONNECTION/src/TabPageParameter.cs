@@ -470,9 +470,9 @@ namespace DATACONNECTION
                             if (definition.identifier == ID_SLEEVETYPE)
                             {
                                 // The sleeve type comes from the sleevetypes cache, not the cell
-                                // text, and is indexed by i - 1. The grid build fills the cache by
-                                // column from 0, and the save path uses i - StartNumber.
-                                param += "|" + definition.identifier + "=" + sleevetypes[i - 1];
+                                // text; the grid build fills the cache by column, so record i is
+                                // at i - offsetSpliceNo.
+                                param += "|" + definition.identifier + "=" + sleevetypes[i - offsetSpliceNo];
                             }
                             else
                             {
@@ -933,8 +933,8 @@ namespace DATACONNECTION
             string startIndex = null, endIndex = null;
             if (pnlIndex.IsEnable)
             {
-                startIndex = startOfData.ToString();
-                endIndex = endOfData.ToString();
+                startIndex = pnlIndex.StartNumber.ToString();
+                endIndex = pnlIndex.EndNumber.ToString();
             }
             else
             {
@@ -1008,9 +1008,9 @@ namespace DATACONNECTION
                     // Sleeve type OP support
                     if (definition.identifier == ID_SLEEVETYPE)
                     {
-                        // Here the sleeve cache is indexed by i - StartNumber, which matches how
-                        // SetDataGridStd fills it.
-                        param += "|" + definition.identifier + "=" + sleevetypes[i - pnlIndex.StartNumber];
+                        // The sleeve cache is filled by column (SetDataGridStd), so record i is at
+                        // i - offsetSpliceNo.
+                        param += "|" + definition.identifier + "=" + sleevetypes[i - offsetSpliceNo];
                     }
                     else
                     {
@@ -1403,12 +1403,24 @@ namespace DATACONNECTION
 
 
                             // Overwrite
-                            DGridViewSettings[i, j] = comboBox;
+                            ReplaceCell(i, j, comboBox);
                         }
                     }
                 }
                 Invoke(progressUpdate, (int)(100.0 * i / pnlIndex.Count));
             }
+        }
+
+        /// <summary>
+        /// Replace a cell: Mono's DataGridView indexer inserts the new cell before the old one
+        /// (the row grows), .NET Framework's replaces it; the old cell left behind is removed.
+        /// </summary>
+        private void ReplaceCell(int column, int row, DataGridViewCell cell)
+        {
+            DataGridViewCellCollection cells = DGridViewSettings.Rows[row].Cells;
+            int count = cells.Count;
+            DGridViewSettings[column, row] = cell;
+            if (cells.Count > count) { cells.RemoveAt(column + 1); }
         }
 
         /// <summary>
@@ -3065,9 +3077,9 @@ namespace DATACONNECTION
             // Get edge of index
             int start = int.Parse(((string)DGridViewSettings.Rows[0].HeaderCell.Value).Replace(NUMBERING, ""));
             int end = start;
-            // Looks at up to the last 4 rows for a numbered header, because in the multi-fiber
+            // Searches back from the last row for a numbered header, because in the multi-fiber
             // layout only the first row of each record is numbered.
-            for (int i = 0; i < 4; i++)
+            for (int i = 0; i < DGridViewSettings.RowCount; i++)
             {
                 if (DGridViewSettings.Rows[DGridViewSettings.RowCount - 1 - i].HeaderCell.Value != null)
                 {
@@ -3131,12 +3143,12 @@ namespace DATACONNECTION
                             DataGridViewComboBoxCell comboBox = CreateComboBox(definition, DGridViewSettings[column, i], str);
 
                             // Refresh panel
-                            DGridViewSettings[column, i] = comboBox;
+                            ReplaceCell(column, i, comboBox);
                         }
                         else
                         {
                             DataGridViewTextBoxCell comboBox = CreateHiddenCell(DGridViewSettings[column, i], str);
-                            DGridViewSettings[column, i] = comboBox;
+                            ReplaceCell(column, i, comboBox);
                         }
                     }
                 }
