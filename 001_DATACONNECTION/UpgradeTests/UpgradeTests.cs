@@ -333,11 +333,11 @@ public class UpgradeTests : IDisposable
         Assert.Contains("DownloadInformationSelnodorFile=DataConnection31.exe.selnodor", ini);
         Assert.Contains("NewVersion=9000", ini);
 
-        string leftover = Path.Combine(FileIO.PATH + @"\", "DataConnection31.exe.selnodor"); // where AutoUpdate.exe puts it
-        Directory.CreateDirectory(Path.GetDirectoryName(leftover));
-        File.WriteAllText(leftover, "");
+        string[] leftovers = new[] { "DataConnection31.exe.selnodor", "Downloader.exe" }.Select(f => Path.Combine(FileIO.PATH + @"\", f)).ToArray(); // where AutoUpdate.exe puts them
+        Directory.CreateDirectory(Path.GetDirectoryName(leftovers[0]));
+        foreach (string f in leftovers) File.WriteAllText(f, "");
         Start().Close();
-        Assert.False(File.Exists(leftover));
+        Assert.DoesNotContain(leftovers, File.Exists);
         Assert.DoesNotContain("[autoupdate]", File.ReadAllText(Ini));
     });
 

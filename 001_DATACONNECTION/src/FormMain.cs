@@ -188,7 +188,7 @@ namespace DATACONNECTION
                 foreach (String fileName in Directory.GetFiles(filesPath))
                 {
                     if (fileName.IndexOf(@"DataConnection31.exe") >= 0
-                        || fileName == filesPath + @"Downloader.exe")
+                        || fileName == Path.Combine(filesPath, @"Downloader.exe"))
                     {
                         File.Delete(fileName);
                     }
