@@ -501,12 +501,14 @@ namespace Fsm70 {
             {
                 NativeDriver.StopStreaming(true);
 
-                if (StreamingThread.ThreadState != System.Threading.ThreadState.Aborted)
+                // ThreadState is a set of flags (a background thread keeps Background), so each
+                // state is tested by its own flag.
+                if ((StreamingThread.ThreadState & System.Threading.ThreadState.Aborted) == 0)
                 {
-                    while (StreamingThread.ThreadState != System.Threading.ThreadState.Stopped)
+                    while ((StreamingThread.ThreadState & System.Threading.ThreadState.Stopped) == 0)
                     {
                         Thread.Sleep(100);
-                        if (StreamingThread.ThreadState == System.Threading.ThreadState.Aborted)
+                        if ((StreamingThread.ThreadState & System.Threading.ThreadState.Aborted) != 0)
                             break;
                     }
                 }
