@@ -30,10 +30,10 @@ namespace DATACONNECTION
 
         public static void Create()
         {
-            // Writing a null key through the API creates the file with an empty section. Nothing
-            // is written if the file already exists.
+            // The file is written with an empty section (a null key through the API would delete
+            // the section instead). Nothing is written if the file already exists.
             if (!File.Exists(INI_FILE_NAME))
-                SetParameter(null, null);
+                File.WriteAllText(INI_FILE_NAME, "[" + INI_KEY_CODE + "]\r\n");
         }
 
         /// <summary>

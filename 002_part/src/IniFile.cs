@@ -37,9 +37,9 @@ public static class IniFile
 	{
 		if (File.Exists(INI_FILE_NAME) == false)
 		{		// INIファイルが存在しない場合
-			// With a null key and value, WritePrivateProfileString writes the section header,
-			// which creates the file.
-			SetParameter(null, null);
+			// A null key would tell WritePrivateProfileString to delete the section, so the file
+			// is written with the empty section directly.
+			File.WriteAllText(INI_FILE_NAME, "[" + INI_KEY_CODE + "]\r\n");
 		}
 	}
 

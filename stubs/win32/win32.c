@@ -53,8 +53,8 @@ int GetPrivateProfileStringA(const char *sec, const char *key, const char *def, 
     return (int)n;
 }
 
-/* A null key deletes the section, a null value the key; a missing file is created with the
-   section (and the key when given). */
+/* A null key deletes the section, a null value the key; a key and value written to a missing
+   file create it with the section. */
 int WritePrivateProfileStringA(const char *sec, const char *key, const char *val, const char *path)
 {
     char line[4096], copy[4096], *out = NULL, *t;
@@ -77,10 +77,8 @@ int WritePrivateProfileStringA(const char *sec, const char *key, const char *val
         fprintf(o, "%s\n", line);
     }
     if (in && !done) done = fprintf(o, "%s=%s\n", key, val);
-    if (!found && (key ? val != NULL : !had)) {
-        fprintf(o, "[%s]\n", sec);
-        if (key) fprintf(o, "%s=%s\n", key, val);
-    }
+    if (!found && key && val)
+        fprintf(o, "[%s]\n%s=%s\n", sec, key, val);
     fclose(o);
     if (f) fclose(f);
     if ((had || len) && (ok = (f = fopen(path, "w")) != NULL)) {
