@@ -1,7 +1,9 @@
 using System;
 using System.Collections;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
+using System.Text;
 using System.Windows.Forms;
 using System.Xml;
 using DATACONNECTION;
@@ -140,6 +142,56 @@ public class SettingsTests
         app.Click(all, FsmText.BUTTON_DOWNLOAD_ALL);
         app.Wait(done);
         Assert.Equal(cells, grids.Select(app.Cells));
+    }
+
+    // Upload All stops at a page whose upload is refused (its range reaches before the downloaded
+    // records): the heater page after it is not sent. After an uploaded page it goes on.
+    [Fact]
+    public void UploadAllStopsAtARefusedPageAndGoesOnAfterAnUploadedOne()
+    {
+        App app = App.Plug("31S");
+        TabPageParameter spl = app.Page("SPL"), heat = app.Page("HEAT");
+        DataGridView sg = app.Grid(spl), hg = app.Grid(heat);
+        Control all = app.On(() => spl.Parent.Parent);
+        app.On(() => app.Page("UTY").ClearGrid());
+        app.Range(spl, "3", "5");
+        app.Click(spl, "Download");
+        app.Range(heat, "1", "1");
+        app.Click(heat, "Download");
+        app.Wait(() => sg.ColumnCount == 3 && hg.ColumnCount == 1 && !FsmUSBComm.CheckTransfer());
+        app.On(() => hg[0, Row(FsmParam.parametersTable31S, "HEAT", "HEATTIME")].Value = "45");
+        app.Range(spl, "1", "5");
+        app.Click(all, FsmText.BUTTON_UPLOAD_ALL, "Yes");
+        app.Wait(() => !FsmUSBComm.CheckTransfer() && app.Button(all, FsmText.BUTTON_DOWNLOAD_ALL).Enabled);
+        Assert.Equal(new[] { FsmText.MESSAGE_OVERWRITE_SPLICER_SETTINGS, FsmText.ERROR_INDEX_RANGE_ERROR }, app.Shown);
+        Assert.Equal("%HEAT-1|HEATTIME=35", app.On(() => FsmUSBComm.SendTextAndReceiveText("%HEAT-1|HEATTIME")));
+
+        app.Range(spl, "3", "5");
+        app.Click(all, FsmText.BUTTON_UPLOAD_ALL, "Yes");
+        app.Wait(() => !FsmUSBComm.CheckTransfer() && app.Button(all, FsmText.BUTTON_DOWNLOAD_ALL).Enabled);
+        Assert.Equal("%HEAT-1|HEATTIME=45", app.On(() => FsmUSBComm.SendTextAndReceiveText("%HEAT-1|HEATTIME")));
+    }
+
+    // Load All of files written elsewhere: a utility page saved with its index panel off (its
+    // record named "Value", SN=EN=0) loads; a cut configuration block is an unreadable file.
+    [Fact]
+    public void LoadAllOfAPageWithoutIndexAndOfACutConfiguration()
+    {
+        App app = App.Plug("31S");
+        DataGridView ug = app.Grid(app.Page("UTY"));
+        Control all = app.On(() => app.Page("UTY").Parent.Parent);
+        Func<string, string, string> write = (name, sections) =>
+        {
+            string f18 = Path.Combine(App.Dir, name + ".f18");
+            byte[] text = Encoding.ASCII.GetBytes("\0InformationModel=31S|FirmVer=01.000|Serial=31S00012345|UtilVer=0.0.0.0|Locale=WORLD\0Information" + sections);
+            using (GZipStream zip = new GZipStream(File.Create(f18), CompressionMode.Compress)) { zip.Write(text, 0, text.Length); }
+            return f18;
+        };
+        app.Click(all, FsmText.BUTTON_OPEN_ALL, write("noindex", "\0UTY\0InfoModel=31S|HeaterType=NONE|SN=0|EN=0\0Info\0ValueValue\0=|OPENINGTITLE1=HELLO|OPENINGTITLE2=|SPLICEMEMORYCOMMENT=|PASSWORD=0000|LANGUAGE=ENGLISH|POWERSAVE=10|MAINTDATE=20240101\0Value\0UTY"));
+        app.Wait(() => app.Shown.Contains(FsmText.MESSAGE_SUCCESS));
+        Assert.Equal("HELLO", app.On(() => ug[0, Row(FsmParam.parametersTable31S, "UTY", "OPENINGTITLE1")].Value));
+        app.Click(all, FsmText.BUTTON_OPEN_ALL, write("cut", "\0Secret\0Info\0Info\0Value0A0B\0Value\0Secret\0Fluid\0Info\0Info\0Value0C\0Value\0Fluid"));
+        app.Wait(() => app.Shown.Contains(FsmText.ERROR_FILE_OPEN) && app.Button(all, FsmText.BUTTON_OPEN_ALL).Enabled);
     }
 
     // 41R: the fiber count joins FIBERTYPE on download (not for BLANK) and leaves it, all digits,

@@ -28,6 +28,7 @@ public class UpgradeTests : IDisposable
     readonly string www = Path.Combine(Base, "www");
     readonly HttpListener server = new HttpListener();
     readonly List<string> requests = new List<string>();
+    int delay; // ms before a firmware file is served
     // one watcher for all tests: a box left by one test's forms must not block the next
     static readonly List<string> messages = new List<string>();
     static Func<string, DialogResult> answer;
@@ -114,6 +115,7 @@ public class UpgradeTests : IDisposable
                 HttpListenerContext c = server.GetContext();
                 string path = Path.Combine(www, c.Request.Url.AbsolutePath.TrimStart('/'));
                 lock (requests) requests.Add(c.Request.Url.AbsolutePath);
+                if (path.EndsWith(".selnodor")) Thread.Sleep(delay);
                 if (File.Exists(path)) { byte[] body = File.ReadAllBytes(path); c.Response.OutputStream.Write(body, 0, body.Length); }
                 else c.Response.StatusCode = 404;
                 c.Response.Close();
@@ -249,6 +251,40 @@ public class UpgradeTests : IDisposable
 
             Click(main, "btnDownloadAndUpgrade");
             Until(() => Said(FsmText.MESSAGE_COMPARE_VERSION("01.100", "01.100")));
+            main.Close();
+        }
+    });
+
+    // Offered at the start and accepted, the firmware download runs as part of the upgrade: the
+    // buttons stay off and the busy flag stays set while it is fetched.
+    [Fact]
+    public void FirmwareOfferedAtStartDownloadsAsAnUpgrade() => OnUi(() =>
+    {
+        File.WriteAllText(Ini, File.ReadAllText(Ini).Replace("CancelDate=9999", "CancelDate=0"));
+        delay = 2000;
+        answer = text => text == FsmText.MESSAGE_NEW_FIRMWARE_FOUND_AND_ASK ? (FsmUSBComm.isReady ? DialogResult.Yes : DialogResult.None)
+            : text == FsmText.MESSAGE_BEFORE_FIRMWARE_UPGRADE ? DialogResult.Yes : DialogResult.OK;
+        using (FormMain main = Start("offer"))
+        {
+            Until(() => { lock (requests) return requests.Contains("/31SR-01.100.selnodor"); });
+            Assert.True(CurrentConfig.isDoingUpgrade);
+            Assert.False(main.Controls.Find("btnDownloadAndUpgrade", true)[0].Enabled);
+            Until(() => Said(FsmText.MESSAGE_UPDATE_SUCCEED_AND_RESTART) && FsmUSBComm.isReady && FsmParam.firmVersion == "01.100");
+            main.Close();
+        }
+    });
+
+    [Fact]
+    public void FiveBadBlocksInARowFailTheUpgrade() => OnUi(() =>
+    {
+        Make("--firmware 01.200");
+        using (FormMain main = Start("bad-blocks", "BADBLOCK 0 A0000\n"))
+        {
+            answer = text => text == FsmText.MESSAGE_BEFORE_FIRMWARE_UPGRADE ? DialogResult.Yes : DialogResult.OK;
+            fileToOpen = Path.Combine(www, "31SR-01.200.selnodor");
+            Click(main, "btnUpgradeFromFile");
+            Until(() => Said(FsmText.ERROR_FAILED_UPGRADING_FIRMWARE) || Said(FsmText.MESSAGE_UPDATE_SUCCEED_AND_RESTART));
+            Assert.True(Said(FsmText.ERROR_FAILED_UPGRADING_FIRMWARE));
             main.Close();
         }
     });

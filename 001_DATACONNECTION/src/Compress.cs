@@ -158,13 +158,17 @@ namespace DATACONNECTION
             try
             {
                 // The incoming length of decompressBuffer caps the output, so the caller must pass
-                // a buffer at least as large as the expected data. The result is then resized to
-                // the byte count Read returned.
+                // a buffer at least as large as the expected data. Read may return part of the
+                // data, so it is called until the stream ends or the buffer is full; the result is
+                // then resized to the byte count read.
                 byte[] bufWork = new byte[decompressBuffer.Length];
-                int bufferSize;
+                int bufferSize = 0, readSize;
                 using (GZipStream gRead = new GZipStream(new MemoryStream(byteArray), CompressionMode.Decompress))
                 {
-                    bufferSize = gRead.Read(bufWork, 0, bufWork.Length);
+                    while (bufferSize < bufWork.Length && (readSize = gRead.Read(bufWork, bufferSize, bufWork.Length - bufferSize)) > 0)
+                    {
+                        bufferSize += readSize;
+                    }
                 }
                 decompressBuffer = new byte[bufferSize];
                 Array.Copy(bufWork, 0, decompressBuffer, 0, bufferSize);

@@ -32,11 +32,11 @@ namespace DATACONNECTION
 
         #region Method
         /// <summary>
-        /// count selects a fiber entry by index. Values above Count are ignored.
+        /// count selects a fiber entry by index. Values of Count and above are ignored.
         /// </summary>
         public void AddError(int count)
         {
-            if ( count <= count_)
+            if ( count < count_)
             {
                 no_[count].AddErr();
             }

@@ -2,6 +2,7 @@ using System.IO;
 using System.Windows.Forms;
 using System;
 using System.Drawing;
+using System.Drawing.Imaging;
 
 namespace DATACONNECTION
 {
@@ -101,8 +102,9 @@ namespace DATACONNECTION
             Clipboard.SetImage(saveImage);
             pictureBox.Image = Clipboard.GetImage();
 
-            // Image.Save with only a path writes PNG whatever the extension.
-            pictureBox.Image.Save(saveImageFileDialog.FileName);
+            // The format follows the extension chosen (PNG for any other).
+            string extension = Path.GetExtension(saveImageFileDialog.FileName).ToLower();
+            pictureBox.Image.Save(saveImageFileDialog.FileName, extension == ".bmp" ? ImageFormat.Bmp : extension == ".jpg" || extension == ".jpeg" ? ImageFormat.Jpeg : ImageFormat.Png);
 
             return saveImageFileDialog.FileName;
         }

@@ -188,9 +188,9 @@ namespace DATACONNECTION
             //Get modelName FPL, if this fails, we will not be able to send backup (for friendly message on retry)
             for (int i = 0; i < 5; i++)
             {
-                // Up to five attempts, 500 ms apart, with an empty reply meaning retry. TrimEnd
+                // Up to five attempts, 500 ms apart, with an empty reply or none meaning retry. TrimEnd
                 // with an empty array strips trailing whitespace.
-                modelNameFPL_ = FsmUSBComm.SendTextAndReceiveText("?GETDETAIL|7|0|FPL785122", 1000, 0).TrimEnd(new char[] { });
+                modelNameFPL_ = (FsmUSBComm.SendTextAndReceiveText("?GETDETAIL|7|0|FPL785122", 1000, 0) ?? "").TrimEnd(new char[] { });
                 if (modelNameFPL_ != "")
                 {
                     break;
@@ -439,7 +439,7 @@ namespace DATACONNECTION
                 child = ((ParameterCollection)parametersTable31R[identifier]).CreateXMLElement(document);
 
                 attribute = document.CreateAttribute("Model");
-                attribute.Value = "41R";
+                attribute.Value = "31R";
                 child.Attributes.Append(attribute);
 
                 attribute = document.CreateAttribute("Identifier");

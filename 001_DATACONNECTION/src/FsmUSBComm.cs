@@ -437,7 +437,8 @@ namespace DATACONNECTION
             int flg;
             lock (UsbLock)
             {
-                UsbServer_.SendText(command, timeout);
+                if (UsbServer_.SendText(command, timeout) != 0)
+                    return true;
                 flg = UsbServer_.SendBinary(ref binary, binary.Length, timeout);
             }
             return !flg.Equals(0) ? true : false;

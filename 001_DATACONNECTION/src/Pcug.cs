@@ -422,8 +422,9 @@ namespace DATACONNECTION
                      {
                          cnt++;
                          // The streak count is only reset when a new region starts, so bad blocks
-                         // are counted across chunks within one region.
-                         if (cnt > 5) return true; // 不良ブロックを5回連続で見つけたら処理終了
+                         // are counted across chunks within one region. A bad block on the last
+                         // attempt leaves the chunk unwritten, which also ends the write.
+                         if (cnt > 5 || i >= 4) return true; // 不良ブロックを5回連続で見つけたら処理終了
                          writePosition += 0x20000; // ブロックサイズ（1024 * 128 ほどで固定) 
                      }
                      else
@@ -448,8 +449,6 @@ namespace DATACONNECTION
                          }
                      }
                  }
-                 // If all five attempts end in bad blocks without exceeding the streak limit, the
-                 // loop still advances and that chunk is never written.
                  writeCnt = writeCnt + readLen; // 1回データ送信で送った総転送バイト数
                  blockCount = blockCount + readLen;
              }

@@ -220,8 +220,8 @@ namespace DATACONNECTION
 
         void btnConfig_Click(object sender, System.EventArgs e)
         {
-            // Only a Tag of exactly "Configuration" starts the config download. Any other Tag,
-            // including the empty one set below, takes the save path.
+            // Only a Tag of exactly "Configuration" starts the config download. The save path
+            // sets it back, so the clicks take turns.
             if ((String)this.btnConfig.Tag == "Configuration")
             {
                 this.btnConfig.Text = "Save";
@@ -231,7 +231,7 @@ namespace DATACONNECTION
             else
             {
                 this.btnConfig.Text = "Configuration";
-                this.btnConfig.Tag = "";
+                this.btnConfig.Tag = "Configuration";
                 buttonSave_Click(null, null);
             }
         }
@@ -476,10 +476,11 @@ namespace DATACONNECTION
         /// <summary>
         /// count++ selects the stage and advances it in one step. The upload has no config stage:
         /// after the utility tab reports, case 3 resets count, ends the transfer and re-enables the
-        /// buttons.
+        /// buttons. A true argument (a tab's upload failed) goes to case 3 at once.
         /// </summary>
         private void frm_UploadCompleated(bool f)
         {
+            if (f) { count = 3; }
             ButtonEnable(false);
             switch (count++)
             {
@@ -571,7 +572,7 @@ namespace DATACONNECTION
             if (flag)
             {
                 FsmParam.ResetConfig();
-                FrmConfig.btnConfig.Enabled = false;
+                this.Invoke((DelTouchControl)(() => { FrmConfig.btnConfig.Enabled = false; }));
                 return false;
             }
             buffer = new byte[size];
@@ -588,7 +589,7 @@ namespace DATACONNECTION
         {
             if (e.Error != null || e.Result != null)
             {
-                bool flag = (bool)e.Result;
+                bool flag = e.Error != null || (bool)e.Result;
                 FsmText.ShowErrorMessage(FsmText.ERROR_SPLICER_NOT_READY, "Data Connection");
                 FsmUSBComm.EndTransfer();
                 ButtonEnable(true);
@@ -946,8 +947,8 @@ namespace DATACONNECTION
         private void BackgroundLoad_RunWorkerCompleted(Object sender, RunWorkerCompletedEventArgs e)
         {
             // USER_AGENT users always get ERROR_FILE_OPEN. Other users see MESSAGE_FAILURE only
-            // for a config data error (-1).
-            int i = (int)e.Result;
+            // for a config data error (-1). A worker that threw has no Result and counts as 1.
+            int i = e.Error != null ? 1 : (int)e.Result;
             if (i != 0)
             {
                 ButtonEnable(true);

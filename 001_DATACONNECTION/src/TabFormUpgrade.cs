@@ -315,7 +315,8 @@ namespace DATACONNECTION {
                     Invoke((Delegate)process);
                 }
             }
-            RenewStatus(EnUpgradeState.STATE_IDLE);
+            if (!isDownloadStarted) // DownloadAndUpgrade leaves the state to the download it started, or idle
+                RenewStatus(EnUpgradeState.STATE_IDLE);
             if (isStartUp && !isDownloadStarted)
             {
                 CloseMainForm();
@@ -400,6 +401,8 @@ namespace DATACONNECTION {
         // PC側のステータスバーの表示を更新
         //--------------------------------------------------
         private bool RenewStatus(EnUpgradeState state = EnUpgradeState.STATE_VOID) {
+            if (InvokeRequired) // the update check's worker
+                return (bool)Invoke(new Func<EnUpgradeState, bool>(RenewStatus), state);
             if (upgradeState_.Equals(EnUpgradeState.STATE_INVALID_DISCONNECTION)) {
                 upgradeState_ = EnUpgradeState.STATE_IDLE;
                 RenewStatus(EnUpgradeState.STATE_IDLE);

@@ -234,7 +234,7 @@ namespace DATACONNECTION
                         ret += str2;
                         // An empty reply to any piece ends the whole download with Result true,
                         // which the completion handler shows as "splicer not ready".
-                        if (ret == null || ret == "") { e.Result = true; return; }
+                        if (str2 == null || str2 == "") { e.Result = true; return; }
                         ret += "|";
                     }
                 }
@@ -242,11 +242,12 @@ namespace DATACONNECTION
                 {
                     // Memory reads get a 5000 timeout and a third argument of 10; settings reads
                     // pass 0.
-                    ret += FsmUSBComm.SendTextAndReceiveText(command, 5000, IsMemoryData ? 10 : 0);
+                    str2 = FsmUSBComm.SendTextAndReceiveText(command, 5000, IsMemoryData ? 10 : 0);
+                    ret += str2;
                 }
 
-                // Error
-                if (ret == null || ret == "")
+                // Error (the last piece's reply; the earlier pieces are checked above)
+                if (str2 == null || str2 == "")
                 {
                     e.Result = true; return;
                 }
@@ -308,7 +309,7 @@ namespace DATACONNECTION
         {
             // Result true means a transfer error. The completed flag separates a finished run from
             // one that stopped without setting it.
-            if (e.Result != null && e.Result.GetType() == typeof(bool) && (bool)e.Result)
+            if (e.Error != null || (e.Result != null && e.Result.GetType() == typeof(bool) && (bool)e.Result))
             {
                 FsmText.ShowErrorMessage(FsmText.ERROR_SPLICER_NOT_READY);
                 progressStart(0, 100, "");
@@ -579,14 +580,14 @@ namespace DATACONNECTION
         /// <param name="e"></param>
         private void BackgroundWorkerUpload_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
-            // OnUploadCompleated gets true when the upload finished; this is the opposite of the
-            // download callback, where true means it failed.
+            // OnUploadCompleated gets true when the upload failed, as the download callback and
+            // the refusals in btnUpload_Click do.
             if (completed)
             {
                 progressEnd();
                 FsmUSBComm.EndTransfer();
                 enableInputItems(true);
-                OnUploadCompleated(true);
+                OnUploadCompleated(false);
                 return;
             }
             else
@@ -594,7 +595,7 @@ namespace DATACONNECTION
                 progressEnd();
                 FsmUSBComm.EndTransfer();
                 enableInputItems(true);
-                OnUploadCompleated(false);
+                OnUploadCompleated(true);
                 return;
             }
 
@@ -609,6 +610,7 @@ namespace DATACONNECTION
         {
             // Set Progress
             BackgroundWorkerSave.WorkerReportsProgress = true;
+            completed = false;
 
             // Get Strings Data
             tmpDataStrings_[0] = ConvertValuesToString();
@@ -1178,8 +1180,10 @@ namespace DATACONNECTION
                 {
                     string[] tempStrings2 = tempStrings[i].Split(new string[] { "\0=" }, StringSplitOptions.None);
                     // Otherwise the text before "\0=" is parsed as the absolute record number; a
-                    // value outside the new range throws.
-                    tmpDataStrings_[int.Parse(tempStrings2[0]) - pnlIndex.StartNumber] = tempStrings2[1];
+                    // value outside the new range throws. "Value" (written with the index panel
+                    // off) takes the records in order.
+                    int recordNo;
+                    tmpDataStrings_[int.TryParse(tempStrings2[0], out recordNo) ? recordNo - pnlIndex.StartNumber : i] = tempStrings2[1];
                 }
             }
 
@@ -1960,11 +1964,11 @@ namespace DATACONNECTION
                     break;
                 }
             }
-            if (parameter == null)
+            // A fiber without error entries has nothing to highlight.
+            if (parameter == null || writeParam == null)
             {
                 return;
             }
-            // Fails if errArray is empty, because writeParam is then null.
             parameter.value = writeParam.Substring(0, writeParam.Length - 1);
             errArray = InverseErr(parameter).Split('-');
             for (int k = 0; k < errArray.Length; k++)
@@ -2096,9 +2100,7 @@ namespace DATACONNECTION
                                     data.SetNo(values.Length);
                                     for (int k = 0; k < values.Length; k++)
                                     {
-                                        // When ERR is the first per-fiber field seen, fiber
-                                        // numbers start at 0 here but at 1 in the data path.
-                                        data.No[k].Data[0] = k.ToString();//心線番号を入力
+                                        data.No[k].Data[0] = (k + 1).ToString();//心線番号を入力
                                     }
                                 }
                                 for (int i = 0; i < values.Length; i++)

@@ -39,7 +39,8 @@ public class ConnectionTests
     }
 
     // GetInformation: a good reply fills model, firmware and serial (false); a splicer that doesn't
-    // know one of the fields asked for answers NAK, which gives true (the attach keeps retrying).
+    // know one of the fields asked for answers NAK, which gives true (the attach keeps retrying);
+    // one that refuses the FPL name leaves it empty.
     [Fact]
     public void GetInformationReadsTheFieldsAndFailsOnNak()
     {
@@ -53,6 +54,12 @@ public class ConnectionTests
         Plug("seeds/seed-nak.txt");
         Wait(() => Status() == FsmText.LABEL_GETTING_INFORMATION);
         Assert.True(FsmParam.GetInformation());
+
+        File.WriteAllText("seeds/seed-nofpl.txt", File.ReadAllText("seeds/seed-41R.txt").Replace("DETAIL-7-0", "#"));
+        Plug("seeds/seed-nofpl.txt");
+        Wait(() => Status() == FsmText.LABEL_GETTING_INFORMATION);
+        Assert.False(FsmParam.GetInformation());
+        Assert.Equal("", FsmParam.modelNameFPL);
         form.Close();
     }
 

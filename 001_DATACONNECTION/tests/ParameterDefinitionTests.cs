@@ -48,9 +48,9 @@ public class ParameterDefinitionTests
         FsmParam.ExportXML();
         FsmParam.DefineAllParametersFromFile();
 
-        // ExportXML writes the 31S groups, and the 31R groups as Model 41R.
+        // ExportXML writes the 31S and 31R groups, each under its own model.
         Assert.Equal(s31, Groups(FsmParam.parametersTable31S));
-        Assert.Equal(r31, Groups(FsmParam.parametersTable41R));
+        Assert.Equal(r31, Groups(FsmParam.parametersTable31R));
         Assert.True(FsmParam.CheckNewDefinition("31S", "V1.01"));
         Assert.False(FsmParam.CheckNewDefinition("41R", "V1.00"));
         Define(); // the shipped definitions again for the tests after this one

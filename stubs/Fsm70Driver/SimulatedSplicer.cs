@@ -12,6 +12,7 @@
 //   FLASH address text   NUL-ended ASCII text at that hex address of the 16 MiB flash image (the
 //                upgrade mode's model name at 3AFFD0; a version at 3AFFE0 becomes FIRMVER on reboot)
 //   MODE UPGRADE starts in upgrade mode (the bootloader), which answers the 8-byte headers of Pcug
+//   BADBLOCK address size   flash writes touching that hex range are answered as bad blocks (size 0)
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -29,6 +30,7 @@ namespace Fsm70
         readonly Dictionary<string, Dictionary<string, string>> records = new Dictionary<string, Dictionary<string, string>>();
         readonly Dictionary<string, byte[]> blocks = new Dictionary<string, byte[]>();
         string pendingBlock;
+        long badStart, badEnd;
         int frame;
         bool upgrade;
 
@@ -49,6 +51,8 @@ namespace Fsm70
                     Encoding.ASCII.GetBytes(arg[1] + "\0").CopyTo(flash, Convert.ToInt32(arg[0], 16));
                 else if (w[0] == "MODE")
                     upgrade = w[1] == "UPGRADE";
+                else if (w[0] == "BADBLOCK")
+                    badEnd = (badStart = Convert.ToInt64(arg[0], 16)) + Convert.ToInt64(arg[1], 16);
                 else
                     foreach (string name in Names(w[0]))
                         foreach (string field in w[1].Split('|'))
@@ -147,7 +151,7 @@ namespace Fsm70
 
         /// <summary>Upgrade mode: big-endian header command(2) address(4) size(2), then the data of a
         /// flash write. Information (model 0x20, version 0x21, 0x51) comes back as the header with
-        /// size 16 and 16 bytes of text; flash writes echo the header, flash reads add the data;
+        /// size 16 and 16 bytes of text; flash writes echo the header (size 0: a bad block), flash reads add the data;
         /// reboot (0x80) answers nothing; anything else gets command 0xFFFF.</summary>
         byte[] Header(byte[] d)
         {
@@ -167,6 +171,7 @@ namespace Fsm70
                     return Reply(command, address, 16, data);
                 case 0x40:
                     if (!inFlash || d.Length < 8 + size) break;
+                    if (address < badEnd && address + size > badStart) return Reply(command, address, 0, null);
                     Array.Copy(d, 8, flash, address, size);
                     return Reply(command, address, size, null);
                 case 0x41:
