@@ -208,10 +208,10 @@ namespace DATACONNECTION
 
                 // Transfer
                 string ret = "";
-                string str2 = "";
+                string reply = "";
                 if (identifier == "UTY")
                 {
-                    ArrayList arr = new ArrayList();
+                    ArrayList pieces = new ArrayList();
                     foreach (ParameterItem item in parameterCollection.parameters)
                     {
                         if (item.definition.type != ParameterDefinition.EnParamType.TYPE_CAPTION)
@@ -222,19 +222,19 @@ namespace DATACONNECTION
                             // command is sent after the loop.
                             if (command.Length > 480)
                             {
-                                arr.Add(command);
+                                pieces.Add(command);
                                 command = parameterCollection.getCommand;
                             }
                         }
                     }
-                    foreach (string s in arr)
+                    foreach (string s in pieces)
                     {
-                        str2 = "";
-                        str2 = FsmUSBComm.SendTextAndReceiveText(s);
-                        ret += str2;
+                        reply = "";
+                        reply = FsmUSBComm.SendTextAndReceiveText(s);
+                        ret += reply;
                         // An empty reply to any piece ends the whole download with Result true,
                         // which the completion handler shows as "splicer not ready".
-                        if (str2 == null || str2 == "") { e.Result = true; return; }
+                        if (reply == null || reply == "") { e.Result = true; return; }
                         ret += "|";
                     }
                 }
@@ -242,12 +242,12 @@ namespace DATACONNECTION
                 {
                     // Memory reads get a 5000 timeout and a third argument of 10; settings reads
                     // pass 0.
-                    str2 = FsmUSBComm.SendTextAndReceiveText(command, 5000, IsMemoryData ? 10 : 0);
-                    ret += str2;
+                    reply = FsmUSBComm.SendTextAndReceiveText(command, 5000, IsMemoryData ? 10 : 0);
+                    ret += reply;
                 }
 
                 // Error (the last piece's reply; the earlier pieces are checked above)
-                if (str2 == null || str2 == "")
+                if (reply == null || reply == "")
                 {
                     e.Result = true; return;
                 }
@@ -530,7 +530,7 @@ namespace DATACONNECTION
                     }
                     else
                     {
-                        ArrayList arr = new ArrayList();
+                        ArrayList pieces = new ArrayList();
                         string strtemp = "";
                         // UTY parameters are cut into pieces longer than 480 characters, each sent
                         // with the bare setCommand header. The "-i" suffix is never added, because
@@ -542,18 +542,18 @@ namespace DATACONNECTION
                                 strtemp += "|" + s;
                                 if (strtemp.Length > 480)
                                 {
-                                    arr.Add(strtemp);
+                                    pieces.Add(strtemp);
                                     strtemp = "";
                                 }
                             }
                         }
-                        if (strtemp != "") { arr.Add(strtemp); }
+                        if (strtemp != "") { pieces.Add(strtemp); }
                         string headers = parameterCollection.setCommand;
                         if (identifier != "UTY")
                         {
                             headers += "-" + i;
                         }
-                        foreach (string s in arr)
+                        foreach (string s in pieces)
                         {
                             string ret = FsmUSBComm.SendTextAndReceiveText(headers + s);
                             if (ret == null || (ret != FsmUSBComm.ResponseCodes.ACK && ret != "[ACK]"))
@@ -1168,8 +1168,8 @@ namespace DATACONNECTION
                 int spliceNum = 1;
                 while (i < tempStrings.Length)
                 {
-                    string[] tempStrings2 = tempStrings[i].Split(new string[] { "\0=" }, StringSplitOptions.None);
-                    tmpDataStrings_[spliceNum - pnlIndex.StartNumber] = tempStrings2[1];
+                    string[] parts = tempStrings[i].Split(new string[] { "\0=" }, StringSplitOptions.None);
+                    tmpDataStrings_[spliceNum - pnlIndex.StartNumber] = parts[1];
                     i++;
                     spliceNum++;
                 }
@@ -1178,12 +1178,12 @@ namespace DATACONNECTION
             {
                 for (int i = 0; i < tempStrings.Length; i++)
                 {
-                    string[] tempStrings2 = tempStrings[i].Split(new string[] { "\0=" }, StringSplitOptions.None);
+                    string[] parts = tempStrings[i].Split(new string[] { "\0=" }, StringSplitOptions.None);
                     // Otherwise the text before "\0=" is parsed as the absolute record number; a
                     // value outside the new range throws. "Value" (written with the index panel
                     // off) takes the records in order.
                     int recordNo;
-                    tmpDataStrings_[int.TryParse(tempStrings2[0], out recordNo) ? recordNo - pnlIndex.StartNumber : i] = tempStrings2[1];
+                    tmpDataStrings_[int.TryParse(parts[0], out recordNo) ? recordNo - pnlIndex.StartNumber : i] = parts[1];
                 }
             }
 
@@ -1470,16 +1470,16 @@ namespace DATACONNECTION
 
         private DataGridViewTextBoxCell CreateHiddenCell(DataGridViewCell cell, string value)
         {
-            DataGridViewTextBoxCell comboBox = new DataGridViewTextBoxCell();
+            DataGridViewTextBoxCell hiddenCell = new DataGridViewTextBoxCell();
             // The style object may be shared with the source cell, so setting colors here can also
             // change that cell's style.
-            comboBox.Style = cell.Style;
-            comboBox.Style.BackColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
-            comboBox.Style.ForeColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
-            comboBox.Style.SelectionBackColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
-            comboBox.Style.SelectionForeColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
-            comboBox.Value = value;
-            return comboBox;
+            hiddenCell.Style = cell.Style;
+            hiddenCell.Style.BackColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
+            hiddenCell.Style.ForeColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
+            hiddenCell.Style.SelectionBackColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
+            hiddenCell.Style.SelectionForeColor = DCVisual.GridCell.COLOR_BACK_DISABLE;
+            hiddenCell.Value = value;
+            return hiddenCell;
         }
 
         public void SetDataGridMem(string modelName)
@@ -1910,7 +1910,7 @@ namespace DATACONNECTION
                 Invoke(progressUpdate, (int)(100.0 * i / pnlIndex.Count));
             }
 
-        }//SetDataGridMem
+        }//SetDateGridMemForMass
 
         /// <summary>
         /// 考慮して最大数を出す。
@@ -1997,11 +1997,11 @@ namespace DATACONNECTION
             // The same ParameterItem clones are reused for each row, so values are cleared first;
             // otherwise fields missing from a record would keep the previous record's values.
             for (int i = 0; i < param.Length; i++) { param[i].value = null; }
-            foreach (string tempStrings in str.Split('|'))
+            foreach (string field in str.Split('|'))
             {
-                if (tempStrings.IndexOf('=') >= 0)
+                if (field.IndexOf('=') >= 0)
                 {
-                    string[] heads = tempStrings.Split('=');
+                    string[] heads = field.Split('=');
                     string head = heads[0].Trim();
                     string val = heads[1].Trim();
                     // An '=' inside the value is rejoined, so only the first '=' separates the key
@@ -2039,11 +2039,11 @@ namespace DATACONNECTION
         {
             data = new DataForMassSplicer();
 
-            foreach (string tempStrings in str.Split('|'))
+            foreach (string field in str.Split('|'))
             {
-                if (tempStrings.IndexOf('=') >= 0)
+                if (field.IndexOf('=') >= 0)
                 {
-                    string[] heads = tempStrings.Split('=');
+                    string[] heads = field.Split('=');
                     string head = heads[0].Trim();
                     string val = heads[1].Trim();
                     if (heads.Length > 2)
@@ -2147,14 +2147,14 @@ namespace DATACONNECTION
         private string InverseErr(ParameterItem item)
         {
             string returnValue = null;
-            string[] CaptionArray = item.definition.StrToReceiveData(item.value.Split(','), "MODE_DEFAULT");
-            if (CaptionArray == null)
+            string[] codeArray = item.definition.StrToReceiveData(item.value.Split(','), "MODE_DEFAULT");
+            if (codeArray == null)
             {
                 return null;
             }
-            for (int i = 0; i < CaptionArray.Length; i++)
+            for (int i = 0; i < codeArray.Length; i++)
             {
-                returnValue += CaptionArray[i] + "-";
+                returnValue += codeArray[i] + "-";
             }
             return returnValue.Substring(0, returnValue.Length-1);
         }
@@ -2754,9 +2754,8 @@ namespace DATACONNECTION
             if (sender != null) { isParent_ = false; }
 
             // Match FSM description
-            bool flag = FsmParam.Is31S();
             // The model is checked through FsmParam.Is31S; a false result stops the download.
-            if(!flag)
+            if(!FsmParam.Is31S())
             {
                 FsmText.ShowErrorMessage(FsmText.ERROR_DIFFERENT_MODEL);
                 OnDownloadCompleated(true);
@@ -2928,8 +2927,7 @@ namespace DATACONNECTION
         public void btnLoad_Click(object sender, EventArgs e)
         {
             // Get filename
-            string filter = EXTENTION_FOR_ALL;
-            saveloadFileName = FileIO.OpenFile(filter, SavedConfiguration.DirectorySetting);
+            saveloadFileName = FileIO.OpenFile(EXTENTION_FOR_ALL, SavedConfiguration.DirectorySetting);
             if (saveloadFileName == null) { return; }
             TabFormParameter.loadFileName_ = Path.GetFileName(saveloadFileName);
 
@@ -3149,8 +3147,8 @@ namespace DATACONNECTION
                         }
                         else
                         {
-                            DataGridViewTextBoxCell comboBox = CreateHiddenCell(DGridViewSettings[column, i], str);
-                            ReplaceCell(column, i, comboBox);
+                            DataGridViewTextBoxCell hiddenCell = CreateHiddenCell(DGridViewSettings[column, i], str);
+                            ReplaceCell(column, i, hiddenCell);
                         }
                     }
                 }
@@ -3176,12 +3174,12 @@ namespace DATACONNECTION
             if (DGridViewSettings.ColumnCount <= 0 || DGridViewSettings.RowCount <= 0) { return; }
 
             // other than cell
-            DataGridView.HitTestInfo tile = dgv.HitTest(e.X, e.Y);
-            if (tile.Type != DataGridViewHitTestType.Cell) { return; }
+            DataGridView.HitTestInfo hit = dgv.HitTest(e.X, e.Y);
+            if (hit.Type != DataGridViewHitTestType.Cell) { return; }
 
             // The cell's Target Index
-            int row = tile.RowIndex;
-            int col = tile.ColumnIndex;
+            int row = hit.RowIndex;
+            int col = hit.ColumnIndex;
 
             // Mouse down position
             DownCell.SetPosition(col, row);
@@ -3236,12 +3234,12 @@ namespace DATACONNECTION
 
             // other than cell
             DataGridView dgv = (DataGridView)sender;
-            DataGridView.HitTestInfo tile = dgv.HitTest(e.X, e.Y);
-            if (tile.Type != DataGridViewHitTestType.Cell) { return; }
+            DataGridView.HitTestInfo hit = dgv.HitTest(e.X, e.Y);
+            if (hit.Type != DataGridViewHitTestType.Cell) { return; }
 
             // The cell's  Target Index
-            int row = tile.RowIndex;                   /* Row No.  */
-            int col = tile.ColumnIndex;                /* Col No.  */
+            int row = hit.RowIndex;                   /* Row No.  */
+            int col = hit.ColumnIndex;                /* Col No.  */
 
             // Cell mouse downed and upped is different
             if (!DownCell.IsEqual(col, row)) { return; }
@@ -3340,8 +3338,8 @@ namespace DATACONNECTION
             // When the mode is changed
             if (DownCell.Row == rowOfModeSelect_)
             {
-                DialogResult della = MessageBox.Show(FsmText.MESSAGE_RESET_ALL_PARAMETER, "Data Connection For 31/41 Series", MessageBoxButtons.YesNo, MessageBoxIcon.Question);
-                if (della == DialogResult.Yes)
+                DialogResult answer = MessageBox.Show(FsmText.MESSAGE_RESET_ALL_PARAMETER, "Data Connection For 31/41 Series", MessageBoxButtons.YesNo, MessageBoxIcon.Question);
+                if (answer == DialogResult.Yes)
                 {
                     DGridViewSettings[DownCell.Column, DownCell.Row].Value = target;
                     selectedMode = target;
