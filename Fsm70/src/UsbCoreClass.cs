@@ -45,37 +45,37 @@ namespace Fsm70 {
 	public virtual event UsbSimpleEventHandler Attached;
 	protected virtual void raise_Attached()
 	{
-	   UsbSimpleEventHandler __temp = this.Attached;
-	   if (__temp != null)
-		__temp();
+	   UsbSimpleEventHandler handler = this.Attached;
+	   if (handler != null)
+		handler();
 	}
 	public virtual event UsbSimpleEventHandler Detached;
 	protected virtual void raise_Detached()
 	{
-	   UsbSimpleEventHandler __temp = this.Detached;
-	   if (__temp != null)
-		__temp();
+	   UsbSimpleEventHandler handler = this.Detached;
+	   if (handler != null)
+		handler();
 	}
 	public virtual event UsbSimpleEventHandler PowerChanged;
 	protected virtual void raise_PowerChanged()
 	{
-	   UsbSimpleEventHandler __temp = this.PowerChanged;
-	   if (__temp != null)
-		__temp();
+	   UsbSimpleEventHandler handler = this.PowerChanged;
+	   if (handler != null)
+		handler();
 	}
 	public virtual event UsbSimpleEventHandler StreamingTerminated;
 	protected virtual void raise_StreamingTerminated()
 	{
-	   UsbSimpleEventHandler __temp = this.StreamingTerminated;
-	   if (__temp != null)
-		__temp();
+	   UsbSimpleEventHandler handler = this.StreamingTerminated;
+	   if (handler != null)
+		handler();
 	}
 	public virtual event ImageReceivedEventHandler ImageReceived;
-	protected virtual void raise_ImageReceived(System.Drawing.Bitmap value0)
+	protected virtual void raise_ImageReceived(System.Drawing.Bitmap bmp)
 	{
-	   ImageReceivedEventHandler __temp = this.ImageReceived;
-	   if (__temp != null)
-		__temp(value0);
+	   ImageReceivedEventHandler handler = this.ImageReceived;
+	   if (handler != null)
+		handler(bmp);
 	}
 
         /// <summary>

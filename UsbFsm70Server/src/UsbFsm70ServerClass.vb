@@ -93,7 +93,7 @@ Public Class UsbFsm70ServerClass
         UsbCom.UninitDriver()
     End Sub
     Public Function ReceiveText(Optional timeout As Int32 = 0) As String Implements IUsbFsm70.ReceiveText
-        Dim ds As Integer
+        Dim nulIndex As Integer
         Dim szBuf As Byte()
         If UsbFuncs.MutexWaitOne(timeout) = True Then
             Try
@@ -111,11 +111,11 @@ Public Class UsbFsm70ServerClass
                 ' Any exception from ReceiveBody is caught and turned into "" only when
                 ' ExceptionEnabled is False. Otherwise it reaches the caller.
                 RecvStr = System.Text.Encoding.UTF8.GetString(szBuf, 0, szBuf.Length)
-                ' The text is cut at the first NUL only when ds > 0. A NUL at index 0 leaves the
+                ' The text is cut at the first NUL only when nulIndex > 0. A NUL at index 0 leaves the
                 ' whole decoded string, NUL included.
-                ds = RecvStr.IndexOf(ControlChars.NullChar)
-                If ds > 0 Then
-                    Return RecvStr.Substring(0, ds)
+                nulIndex = RecvStr.IndexOf(ControlChars.NullChar)
+                If nulIndex > 0 Then
+                    Return RecvStr.Substring(0, nulIndex)
                 End If
                 Return RecvStr
             Finally
@@ -130,11 +130,9 @@ Public Class UsbFsm70ServerClass
     ''' With exceptions disabled, any failure or lock timeout returns Nothing.
     ''' </summary>
     Public Function ReceiveBinary(Optional timeout As Int32 = 0) As Byte() Implements IUsbFsm70.ReceiveBinary
-        Dim ByteArray As Byte() = Nothing
         If UsbFuncs.MutexWaitOne(timeout) = True Then
             Try
-                ByteArray = UsbFuncs.ReceiveBody(ErrorData, timeout)
-                Return ByteArray
+                Return UsbFuncs.ReceiveBody(ErrorData, timeout)
             Catch eerr As System.Exception
                 If ErrorData.ExceptionEnabled = True Then
                     Throw eerr
@@ -152,11 +150,9 @@ Public Class UsbFsm70ServerClass
     ''' Returns Nothing on failure when exceptions are disabled, and on lock timeout.
     ''' </summary>
     Public Function Read(ByVal size As Int32, Optional timeout As Int32 = Nothing) As Byte() Implements IUsbFsm70.Read
-        Dim ByteArray As Byte() = Nothing
         If UsbFuncs.MutexWaitOne(timeout) = True Then
             Try
-                ByteArray = UsbFuncs.ReadBody(ErrorData, size, timeout)
-                Return ByteArray
+                Return UsbFuncs.ReadBody(ErrorData, size, timeout)
             Catch eerr As System.Exception
                 If ErrorData.ExceptionEnabled = True Then
                     Throw eerr
@@ -171,11 +167,9 @@ Public Class UsbFsm70ServerClass
         Return Nothing
     End Function
     Public Function SendBinary(ByRef buf As Byte(), ByVal size As Int32, ByVal timeout As Int32) As Int32 Implements IUsbFsm70.SendBinary
-        Dim ret As Integer
         If UsbFuncs.MutexWaitOne(timeout) Then
             Try
-                ret = UsbFuncs.WriteBody(ErrorData, buf, size, timeout)
-                Return ret
+                Return UsbFuncs.WriteBody(ErrorData, buf, size, timeout)
             Catch eerr As System.Exception
                 If ErrorData.ExceptionEnabled = True Then
                     Throw eerr
@@ -214,7 +208,7 @@ Public Class UsbFsm70ServerClass
                 Try
                     ' This drains and discards any pending reply. It reads up to 615432 bytes with
                     ' a 100 ms timeout, and an empty pipe simply ends in a swallowed exception.
-                    UsbFuncs.UsbCom.Read(UsbFuncs.DefaultBuf, 615432, 100)
+                    UsbFuncs.UsbCom.Read(UsbFuncs.DefaultBuf, UsbFuncsClass.DEFAULT_BUF_SIZE, 100)
                 Catch eerr As System.Exception
                 End Try
                 System.Threading.Thread.Sleep(20)
@@ -227,38 +221,38 @@ Public Class UsbFsm70ServerClass
     End Sub
 
     Public Sub StartVideo() Implements IUsbFsm70.StartVideo
-        Dim data1 As String
-        Dim retval As Integer
-        Dim chkflag As Boolean
-        Dim DateData As String
+        Dim versionField As String
+        Dim version As Integer
+        Dim isAsic As Boolean
+        Dim versionReply As String
         ' A nonzero status from SendText means the board version request was not sent, so no
         ' streaming is started.
         If SendText("=INF|BOARDVER", 3000) Then
             Exit Sub 'fail to communicate
         End If
-        DateData = ReceiveText(3000)
-        If DateData Is Nothing Or DateData = "" Then
+        versionReply = ReceiveText(3000)
+        If versionReply Is Nothing Or versionReply = "" Then
             Exit Sub 'fail to get data
         End If
         Try
             ' This takes the reply's second '|' field and then the text after its '='. For example
             ' "A|B=80" gives "80".
-            data1 = Split(Split(DateData, "|")(1), "=")(1)
+            versionField = Split(Split(versionReply, "|")(1), "=")(1)
             ' The field is parsed as one hex byte, so "80" gives 128. Anything above FF or
             ' anything that is not hex throws and leaves through the parse-error exit.
-            retval = Byte.Parse(data1, Globalization.NumberStyles.HexNumber)
+            version = Byte.Parse(versionField, Globalization.NumberStyles.HexNumber)
             ' The high bit of the version byte picks the stream format.
-            If retval >= 128 Then
-                chkflag = True 'YUV422
+            If version >= 128 Then
+                isAsic = True 'YUV422
             Else
-                chkflag = False 'Grayscale
+                isAsic = False 'Grayscale
             End If
         Catch eerr As Exception
             Exit Sub 'parse error
         End Try
         If UsbFuncs.MutexWaitOne(3000) Then
             Try
-                UsbFuncs.UsbCom.StreamingStart(chkflag)
+                UsbFuncs.UsbCom.StreamingStart(isAsic)
             Finally
                 UsbFuncs.MutexRelease()
             End Try
@@ -398,7 +392,6 @@ Public Class UsbFsm70ServerClass
     ''' follow it. True means failure at any of these steps.
     ''' </summary>
     Public Function CommandAndSendBinary(ByVal cmd As String, ByRef buf As Byte(), ByVal dataLength As Int32, Optional timeout As Int32 = 1000) As Boolean Implements IUsbFsm70.CommandAndSendBinary
-        Dim LenStr As Integer = Len(cmd)
         If UsbFuncs.MutexWaitOne(timeout) Then
             Try
                 If Command(cmd, timeout) Then

@@ -6,7 +6,7 @@ Imports System.Threading
 ''' returns 0 when done; on failure ErrorCode takes the driver's error (1 no device, 2 timeout).
 ''' </summary>
 Public Class UsbFuncsClass
-    Const DEFAULT_BUF_SIZE As Integer = 615432
+    Friend Const DEFAULT_BUF_SIZE As Integer = 615432
 
     Public Shared _ConnectionStatus As Boolean
     Public Shared LockObject As New Object
