@@ -32,13 +32,13 @@ namespace DATACONNECTION
 
         #region Method
         /// <summary>
-        /// count selects a fiber entry by index. Values of Count and above are ignored.
+        /// index selects a fiber entry. Values of Count and above are ignored.
         /// </summary>
-        public void AddError(int count)
+        public void AddError(int index)
         {
-            if ( count < count_)
+            if ( index < count_)
             {
-                no_[count].AddErr();
+                no_[index].AddErr();
             }
         }
 

@@ -114,7 +114,7 @@ namespace DATACONNECTION
             // Returns true on any failure. Fields parsed before the failure keep their new values,
             // so an aborted read can leave old and new device data mixed.
             string resultStr;
-            string unitName;
+            string key;
             string[] recvDatas;
 
             FsmUSBComm.ResetConnection();
@@ -137,11 +137,11 @@ namespace DATACONNECTION
             }
 
             //モデル名取得(UNK or S-31 or S-31I or S-41 or R-41 or G-3)
-            unitName = recvDatas[1].Split(new char[] { '=' })[0];
+            key = recvDatas[1].Split(new char[] { '=' })[0];
             // Fields are checked by position, not searched for: slot 1 must be MODELNAME=..., then
             // FIRMVER, SERNUM and LICENSEDAREA in that order. A key in the wrong slot aborts with
             // an error.
-            if (unitName == "MODELNAME")
+            if (key == "MODELNAME")
             {
                 // Only the text between the first and second '=' is kept. For "MODELNAME=31S", the
                 // model name is "31S".
@@ -153,8 +153,8 @@ namespace DATACONNECTION
             }
 
             //メーカーファームウェアバージョン取得
-            unitName = recvDatas[2].Split(new char[] { '=' })[0];
-            if (unitName == "FIRMVER")
+            key = recvDatas[2].Split(new char[] { '=' })[0];
+            if (key == "FIRMVER")
             {
                 firmVersion_ = recvDatas[2].Split(new char[] { '=' })[1];
             }
@@ -164,8 +164,8 @@ namespace DATACONNECTION
             }
             
             //シリアル番号取得
-            unitName = recvDatas[3].Split(new char[] { '=' })[0];
-            if (unitName == "SERNUM")
+            key = recvDatas[3].Split(new char[] { '=' })[0];
+            if (key == "SERNUM")
             {
                 serialNum_ = recvDatas[3].Split(new char[] { '=' })[1];
             }
@@ -175,8 +175,8 @@ namespace DATACONNECTION
             }
             
             //対象可能Locale取得
-            unitName = recvDatas[4].Split(new char[] { '=' })[0];
-            if (unitName == "LICENSEDAREA")
+            key = recvDatas[4].Split(new char[] { '=' })[0];
+            if (key == "LICENSEDAREA")
             {
                 locale_ = recvDatas[4].Split(new char[] { '=' })[1];
             }
@@ -254,8 +254,8 @@ namespace DATACONNECTION
             // ResetConfig this is always false.
             if (null == SecretBytBuf ||
                 null == FluidBytBuf ||
-                SecretBytBuf.Length != 4096 ||
-                FluidBytBuf.Length != 2048)
+                SecretBytBuf.Length != FsmConst.DATA_SIZE_SECRET ||
+                FluidBytBuf.Length != FsmConst.DATA_SIZE_FLUID)
 
             {
                 return false;
@@ -284,9 +284,9 @@ namespace DATACONNECTION
                         throw new IOException();
                     }
                     // File.Copy does not create the target folder, so it must exist first.
-                    if (!Directory.Exists("C:\\Elnozo\\31Series\\DataConnection"))
+                    if (!Directory.Exists(FileIO.PATH))
                     {
-                        Directory.CreateDirectory("C:\\Elnozo\\31Series\\DataConnection");
+                        Directory.CreateDirectory(FileIO.PATH);
                     }
                     File.Copy(orgfile, XMLTag.FILE_NAME);
                 }

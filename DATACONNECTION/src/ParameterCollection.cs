@@ -62,16 +62,16 @@ namespace DATACONNECTION
         public void ParseXML(XmlElement paramClassElement)
         {
             // Create instance for parameter
-            XmlNodeList parameters = paramClassElement.GetElementsByTagName("Parameter");
+            XmlNodeList parameterElements = paramClassElement.GetElementsByTagName(XMLTag.PARAMETER);
             // The array is sized by the number of Parameter elements, and each element's Index
             // attribute places it. Indexes must therefore cover 0..Count-1 exactly once; a gap
             // leaves a null slot and an index out of range throws.
-            this.parameters_ = new ParameterItem[parameters.Count];
+            this.parameters_ = new ParameterItem[parameterElements.Count];
 
             // Read child elements.
-            foreach (XmlElement element in parameters)
+            foreach (XmlElement element in parameterElements)
             {
-                string ident = element.Attributes["Identifier"].Value;
+                string ident = element.Attributes[XMLTag.IDENTIFIER].Value;
                 int index = int.Parse(element.Attributes["Index"].Value);
 
                 this.parameters[index] = new ParameterItem(new ParameterDefinition(ident, element));
@@ -97,7 +97,7 @@ namespace DATACONNECTION
                 attribute.Value = i.ToString();
                 child.Attributes.Append(attribute);
 
-                attribute = document.CreateAttribute("Identifier");
+                attribute = document.CreateAttribute(XMLTag.IDENTIFIER);
                 attribute.Value = definition.identifier;
                 child.Attributes.Append(attribute);
 
@@ -144,8 +144,7 @@ namespace DATACONNECTION
                 return true;
             }
 
-            string testStr = strValue;
-            foreach (string result in testStr.Split(new char[] { '|' }))
+            foreach (string result in strValue.Split(new char[] { '|' }))
             {
                 if (result.IndexOf('=') >= 0)
                 {

@@ -182,7 +182,7 @@ namespace DATACONNECTION
         private void AddConfigTabPage(TabpageConfig configTab)
         {
             CreateLinkForFormConfig(configTab, FsmText.TAB_CAPTION_CONFIG_CODE);
-            TabWindow.TabPages.Add((TabPage)configTab);
+            TabWindow.TabPages.Add(configTab);
         }
 
         public void ShowConfigTab()
@@ -322,16 +322,16 @@ namespace DATACONNECTION
             }
             if (sw)
             {
-                bool flag = false;
+                bool anyDataCompleted = false;
                 foreach (Control control in this._MyChildren)
                 {
                     // The exact type test skips the config tab, which is also held in _MyChildren.
                     if (control.GetType() == typeof(TabPageParameter))
                     {
-                        flag |= ((TabPageParameter)control).DataCompleted;
+                        anyDataCompleted |= ((TabPageParameter)control).DataCompleted;
                     }
                 }
-                if (!flag)
+                if (!anyDataCompleted)
                 {
                     this.btnSaveAll.Enabled = false;
                     this.btnExcelAll.Enabled = false;
@@ -424,9 +424,9 @@ namespace DATACONNECTION
         /// Stage 3 hands over to the config worker, whose completion handler ends the transfer and
         /// re-enables the buttons.
         /// </summary>
-        private void frm_DownloadCompleated(bool f)
+        private void frm_DownloadCompleated(bool failed)
         {
-            if (f)
+            if (failed)
             {
                 count = 0;
                 FsmUSBComm.EndTransfer();
@@ -478,9 +478,9 @@ namespace DATACONNECTION
         /// after the utility tab reports, case 3 resets count, ends the transfer and re-enables the
         /// buttons. A true argument (a tab's upload failed) goes to case 3 at once.
         /// </summary>
-        private void frm_UploadCompleated(bool f)
+        private void frm_UploadCompleated(bool failed)
         {
-            if (f) { count = 3; }
+            if (failed) { count = 3; }
             ButtonEnable(false);
             switch (count++)
             {
@@ -529,23 +529,23 @@ namespace DATACONNECTION
             Locale_ = FsmParam.locale;
             FsmParam.ResetConfig();
 
-            if (!SetBytBuf("?GETCONFIGURATIONSECRET", ref FsmParam.SecretBytBuf, 4096))
+            if (!SetBytBuf("?GETCONFIGURATIONSECRET", ref FsmParam.SecretBytBuf, FsmConst.DATA_SIZE_SECRET))
             {
                 e.Result = true;
                 return;
             }
-            this.Invoke(new Action<int>(ProgressBarUpdate), ((count++)) * step);
+            this.Invoke(new Action<int>(ProgressBarUpdate), (count++) * step);
 
-            if (!SetBytBuf("?GETCONFIGURATIONFLUID", ref FsmParam.FluidBytBuf, 2048))
+            if (!SetBytBuf("?GETCONFIGURATIONFLUID", ref FsmParam.FluidBytBuf, FsmConst.DATA_SIZE_FLUID))
             {
                 e.Result = true;
                 return;
             }
-            this.Invoke(new Action<int>(ProgressBarUpdate), ((count++)) * step);
+            this.Invoke(new Action<int>(ProgressBarUpdate), (count++) * step);
             
             FrmConfig.GetOpenDataForSending(FsmParam.modelName, FsmParam.serialNum);
 
-            this.Invoke(new Action<int>(ProgressBarUpdate), ((count++)) * step);
+            this.Invoke(new Action<int>(ProgressBarUpdate), (count++) * step);
             
             BackgroundConfigDown.ReportProgress(100);
         }
@@ -556,20 +556,20 @@ namespace DATACONNECTION
         /// </summary>
         private bool SetBytBuf(string cmd, ref byte[] buffer, int size)
         {
-            bool flag = false;
+            bool failed = false;
             byte[] data;
             if ((data = FsmUSBComm.SendTextAndReceiveFlexibleBinary(cmd, 5000)) == null)
             {
-                flag = true;
+                failed = true;
             }
             else
             {
                 if (data.Length != size)
                 {
-                    flag = true;
+                    failed = true;
                 }
             }
-            if (flag)
+            if (failed)
             {
                 FsmParam.ResetConfig();
                 this.Invoke((DelTouchControl)(() => { FrmConfig.btnConfig.Enabled = false; }));
@@ -589,7 +589,6 @@ namespace DATACONNECTION
         {
             if (e.Error != null || e.Result != null)
             {
-                bool flag = e.Error != null || (bool)e.Result;
                 FsmText.ShowErrorMessage(FsmText.ERROR_SPLICER_NOT_READY, "Data Connection");
                 FsmUSBComm.EndTransfer();
                 ButtonEnable(true);
@@ -641,7 +640,7 @@ namespace DATACONNECTION
             // the completion handler sees false and reports failure.
             isCompleted = false;
             String str = "";
-            String str0;
+            String hex;
             String Verstr = System.Windows.Forms.Application.ProductVersion;
 
             // The Information block holds pipe-separated Key=Value pairs between two
@@ -678,20 +677,18 @@ namespace DATACONNECTION
             // section, which is the layout ConfigDataSet parses back.
             if (FsmParam.ConfigCheck())
             {
-                str0 = "";
-                str0 = BitConverter.ToString(FsmParam.SecretBytBuf);
-                str0 = str0.Replace("-", "");
+                hex = BitConverter.ToString(FsmParam.SecretBytBuf);
+                hex = hex.Replace("-", "");
                 str += "\0Secret\0Info\0Info";
                 str += "\0Value";
-                str += str0;
+                str += hex;
                 str += "\0Value";
                 str += "\0Secret";
-                str0 = "";
-                str0 = BitConverter.ToString(FsmParam.FluidBytBuf);
-                str0 = str0.Replace("-", "");
+                hex = BitConverter.ToString(FsmParam.FluidBytBuf);
+                hex = hex.Replace("-", "");
                 str += "\0Fluid\0Info\0Info";
                 str += "\0Value";
-                str += str0;
+                str += hex;
                 str += "\0Value";
                 str += "\0Fluid";
             }
@@ -721,13 +718,13 @@ namespace DATACONNECTION
                 return;
             }
 
-            byte[] bytx = (byte[])e.Result;
-            byte[] bytz = new byte[0];
-            if (Compress.GZipCompress(bytx, ref bytz))
+            byte[] bytData = (byte[])e.Result;
+            byte[] bytCompressed = new byte[0];
+            if (Compress.GZipCompress(bytData, ref bytCompressed))
             {
                 return;
             }
-            Compress.WriteFileStream(saveloadFileName, bytz);
+            Compress.WriteFileStream(saveloadFileName, bytCompressed);
             ButtonEnable(true);
             FsmUSBComm.EndTransfer();
             ProgressBarEnd();
@@ -789,9 +786,7 @@ namespace DATACONNECTION
         /// <param name="e"></param>
         private void buttonLoad_Click(Object sender, EventArgs e)
         {
-            string extention = EXTENTION_FOR_ALL;
-
-            saveloadFileName = FileIO.OpenFile(extention, SavedConfiguration.DirectorySetting);
+            saveloadFileName = FileIO.OpenFile(EXTENTION_FOR_ALL, SavedConfiguration.DirectorySetting);
             if (saveloadFileName == null)
             {
                 return;
@@ -815,15 +810,15 @@ namespace DATACONNECTION
             // success. Every early return before the end keeps 1.
             e.Result = 1;
 
-            byte[] bytx = Compress.ReadFileStream(saveloadFileName);
+            byte[] bytCompressed = Compress.ReadFileStream(saveloadFileName);
             // The buffer is fixed at 10,240,000 bytes before decompressing. A true return from
             // GZipDecompress counts as failure and leaves Result at 1.
-            byte[] bytz = new byte[10240000];
-            if (Compress.GZipDecompress(bytx, ref bytz))
+            byte[] bytData = new byte[10240000];
+            if (Compress.GZipDecompress(bytCompressed, ref bytData))
             {
                 return;
             }
-            str = System.Text.Encoding.ASCII.GetString(bytz);
+            str = System.Text.Encoding.ASCII.GetString(bytData);
 
             string[] ss;
             string strInfo = null;
@@ -929,12 +924,12 @@ namespace DATACONNECTION
             FsmParam.ResetConfig();
             if (strSecret != null && strFluid != null)
             {
-                if (!ConfigDataSet(strSecret, ref FsmParam.SecretBytBuf, 4096))
+                if (!ConfigDataSet(strSecret, ref FsmParam.SecretBytBuf, FsmConst.DATA_SIZE_SECRET))
                 {
                     e.Result = -1;
                     return;
                 }
-                if (!ConfigDataSet(strFluid, ref FsmParam.FluidBytBuf, 2048))
+                if (!ConfigDataSet(strFluid, ref FsmParam.FluidBytBuf, FsmConst.DATA_SIZE_FLUID))
                 {
                     e.Result = -1;
                     return;
@@ -948,8 +943,8 @@ namespace DATACONNECTION
         {
             // USER_AGENT users always get ERROR_FILE_OPEN. Other users see MESSAGE_FAILURE only
             // for a config data error (-1). A worker that threw has no Result and counts as 1.
-            int i = e.Error != null ? 1 : (int)e.Result;
-            if (i != 0)
+            int result = e.Error != null ? 1 : (int)e.Result;
+            if (result != 0)
             {
                 ButtonEnable(true);
                 FsmUSBComm.EndTransfer();
@@ -962,7 +957,7 @@ namespace DATACONNECTION
                 }
                 else
                 {
-                    if (i == 1)
+                    if (result == 1)
                     {
                         FsmText.ShowErrorMessage(FsmText.ERROR_FILE_OPEN, "Data Connection");
                     }

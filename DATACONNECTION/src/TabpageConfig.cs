@@ -55,9 +55,9 @@ namespace DATACONNECTION
             FsmUSBComm.AttachUsbFirst += new DelUsbAttach(this.attachOnNormalMode);
 
             // set progressbar event
-            progressStart += ((IProgressBar)parent).ProgressBarStart;
-            progressUpdate += ((IProgressBar)parent).ProgressBarUpdate;
-            progressEnd += ((IProgressBar)parent).ProgressBarEnd;
+            progressStart += parent.ProgressBarStart;
+            progressUpdate += parent.ProgressBarUpdate;
+            progressEnd += parent.ProgressBarEnd;
 
             //モデル名＆シリアル番号初期化
             OPModel = "";
@@ -93,8 +93,7 @@ namespace DATACONNECTION
             {
                 // Interlocked keeps reads and writes atomic between the UI thread and the worker.
                 // A value of 1 means a transfer is in progress, and any other value means idle.
-                long readValue = Interlocked.Read(ref this._TransferStatusValue);
-                return (readValue != 1) ? false : true;
+                return Interlocked.Read(ref this._TransferStatusValue) == 1;
             }
             set
             {
