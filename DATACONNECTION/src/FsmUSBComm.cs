@@ -214,7 +214,7 @@ namespace DATACONNECTION
             // The device is probed with PCUG command 0x21. In upgrade mode it answers with an
             // 8-byte header whose byte 7 is 0x10.
             Thread.Sleep(MODE_CHANGE_WAIT_INTERVAL);
-            if (SendPcugCommand(0x21, 0x00, USB_DEFAULT_TIMEOUT))
+            if (SendPcugCommand(FsmPCUGConst.COMMAND_FOR_VERSION, 0x00, USB_DEFAULT_TIMEOUT))
             {
                 // A send failure means the device is not in upgrade mode. Clear whatever the
                 // failed send left behind.
@@ -226,9 +226,9 @@ namespace DATACONNECTION
                 return false;
             // Byte 7 mirrors the 0x10 flag that SendPcugCommand sets for commands 0x20 and 0x21.
             if (!binary[7].Equals((byte)0x10)) return false;
-            string version = RequestInformationOnUpgradeMode(0x21);
+            string version = RequestInformationOnUpgradeMode(FsmPCUGConst.COMMAND_FOR_VERSION);
             VersionManager.SetCurrentFirmwareVersion(version);
-            string modelname = RequestInformationOnUpgradeMode(0x20);
+            string modelname = RequestInformationOnUpgradeMode(FsmPCUGConst.COMMAND_FOR_MODELNAME);
             VersionManager.SetModelName(modelname);
             return true;
         }
@@ -258,8 +258,8 @@ namespace DATACONNECTION
 
             if (isUpgradeMode)
             {
-                string modelName = RequestInformationOnUpgradeMode(0x20);
-                string firmVersion = RequestInformationOnUpgradeMode(0x21);
+                string modelName = RequestInformationOnUpgradeMode(FsmPCUGConst.COMMAND_FOR_MODELNAME);
+                string firmVersion = RequestInformationOnUpgradeMode(FsmPCUGConst.COMMAND_FOR_VERSION);
                 if (modelName == null || firmVersion == null)
                     splicerInformation = null;
                 else
@@ -287,8 +287,8 @@ namespace DATACONNECTION
             byte[] binary;
             if (ReceiveFixedBinary(out binary, 24, USB_DEFAULT_TIMEOUT))
                 return null;
-            byte[] temp = new byte[16];
-            for (int i = 0; i < 16; i++)
+            byte[] temp = new byte[FsmPCUGConst.INFORMATION_LENGTH];
+            for (int i = 0; i < FsmPCUGConst.INFORMATION_LENGTH; i++)
             {
                 temp[i] = binary[i + 8];
                 // Bytes after the first NUL stay zero, and the Replace below removes them.
@@ -398,9 +398,9 @@ namespace DATACONNECTION
 
             // Information commands 0x20 and 0x21 carry 0x10 in byte 7. Other commands leave it
             // zero. The sector is truncated to its low byte.
-            if (command == 0x20 || command == 0x21)
+            if (command == FsmPCUGConst.COMMAND_FOR_MODELNAME || command == FsmPCUGConst.COMMAND_FOR_VERSION)
             {
-                binary = new byte[8];
+                binary = new byte[FsmPCUGConst.COMMAND_LENGTH];
                 binary[1] = command;
                 binary[3] = (byte)sector;
                 binary[7] = 0x10;
@@ -408,7 +408,7 @@ namespace DATACONNECTION
             }
             else
             {
-                binary = new byte[8];
+                binary = new byte[FsmPCUGConst.COMMAND_LENGTH];
                 binary[1] = command;
                 binary[3] = (byte)sector;
                 return SendBinary(binary, timeout);
@@ -546,12 +546,12 @@ namespace DATACONNECTION
 
         public static bool SendCommandAndSendBinary(string command, byte[] binary, int timeout)
         {
-            bool isSuccess;
+            bool isError;
             lock (UsbLock)
             {
-                isSuccess = UsbServer_.CommandAndSendBinary(command, ref binary, binary.Length, timeout);
+                isError = UsbServer_.CommandAndSendBinary(command, ref binary, binary.Length, timeout);
             }
-            return isSuccess;
+            return isError;
         }
         #endregion
 
