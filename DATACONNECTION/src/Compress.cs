@@ -57,9 +57,7 @@ namespace DATACONNECTION
                 int fInPtr;
                 int fOutPtr;
                 pOBuffer = new byte[fLength];
-                Decimal.Truncate(new Decimal(10));
-                // Integer division already truncates, so this equals fLength / pPattern.
-                fWorkCnt = (int)Decimal.Truncate((Decimal)(fLength / pPattern));
+                fWorkCnt = fLength / pPattern;
                 int fAmari = fLength % pPattern;
                 if (pShuffle)
                 {

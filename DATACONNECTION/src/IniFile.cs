@@ -107,8 +107,8 @@ namespace DATACONNECTION
         public static StStringParameter language = new StStringParameter("Language", "");
 
         public static StStringParameter SelnodorServerName = new StStringParameter("Server", "http://www.splicer-vendor.example");
-        public static StStringParameter locationUpdateInformation = new StStringParameter("UpdateInformation", "/dev/splicers/31Series/Update/UpdateInformation31Series.xml");
-        public static StStringParameter locationDownloader = new StStringParameter("Downloader", "/dev/splicers/31Series/Update/DataConnection/DC_dlr.selnodor");
+        public static StStringParameter locationUpdateInformation = new StStringParameter("UpdateInformation", FsmUpdateInformation.DEFAULT_LOCATION_UPDATE_INFORMATION);
+        public static StStringParameter locationDownloader = new StStringParameter("Downloader", FsmUpdateInformation.DEFAULT_LOCATION_DOWNLOADER);
         public static StStringParameter cancelDate = new StStringParameter("CancelDate", "");
         public static StBoolParameter startupCheck = new StBoolParameter("StartupCheck", true);
 

@@ -96,9 +96,9 @@ namespace DATACONNECTION
             // コンストラクタ
             public Header()
             {
-                command = (UInt16)0;
-                param = (UInt32)0;
-                size = (UInt16)0;
+                command = 0;
+                param = 0;
+                size = 0;
             }
 
             public Header(Command request, uint param, UInt16 size)
@@ -214,8 +214,8 @@ namespace DATACONNECTION
             {
                 // The 16 MiB buffer is filled with 0xFF, the erased-flash value, so any bytes not
                 // loaded match blank flash.
-                WriteROMData = new byte[0x01000000];
-                for (uint i = 0; i < 0x01000000; i++)
+                WriteROMData = new byte[FsmPCUGConst.ADDRESS_ROM_SIZE];
+                for (uint i = 0; i < FsmPCUGConst.ADDRESS_ROM_SIZE; i++)
                 {
                     WriteROMData[i] = 0xff;
                 }
@@ -233,7 +233,7 @@ namespace DATACONNECTION
             byte[] response;
 
             // リクエストコマンド送信
-            if (FsmUSBComm.SendPcugCommand(0, 0, 1000))
+            if (FsmUSBComm.SendPcugCommand(FsmPCUGConst.COMMAND_UPGRADE_MODE, 0, 1000))
             {
                 errorMessage_ = "Upgrade Mode Error ( send ).";
                 return true;
@@ -300,7 +300,7 @@ namespace DATACONNECTION
 
         public byte[] GetInformation(byte command)
         {
-            byte[] dataByte = new byte[16];
+            byte[] dataByte = new byte[FsmPCUGConst.INFORMATION_LENGTH];
             
             if (FsmUSBComm.SendPcugCommand(command, 0, 1000))
             {
@@ -337,7 +337,7 @@ namespace DATACONNECTION
 
             // The payload starts after the 8-byte header. Copying stops at the first NUL, so a
             // 16-byte string with no NUL fills dataByte completely.
-            for (int i = 0; i < 16; i++)
+            for (int i = 0; i < FsmPCUGConst.INFORMATION_LENGTH; i++)
             {
                 dataByte[i] = response[i + 8];
                 if (dataByte[i] == 0x00) break;
@@ -348,7 +348,7 @@ namespace DATACONNECTION
          // ファームウェアアップグレード
          public bool DoUpgrade()
          {
-             byte[] WriteData = new byte[(int)0x00001000]; // 転送データ：書込みサイズ
+             byte[] WriteData = new byte[0x00001000]; // 転送データ：書込みサイズ
 
              byte[] afterData = new byte[0x00001000];
              bool oldfw = false;
@@ -501,7 +501,7 @@ namespace DATACONNECTION
                  // The last chunk reads the remainder. Example: with a total of 0x2800 and a chunk
                  // of 0x1000, the last read is 0x800. This assumes counter is at a multiple of the
                  // chunk size.
-                 readLen = (int)(WriteROMDataLength % length);
+                 readLen = WriteROMDataLength % length;
              }
 
              // 指定分のデータを取得する
@@ -532,7 +532,6 @@ namespace DATACONNECTION
                  // as failure.
                  if (sendLen != (cmdWriteHeader.Length + count)) return false;
              }
-             ;
 
              // 応答受信
              Header rspWriteHeader = new Header();
@@ -572,14 +571,14 @@ namespace DATACONNECTION
 
              // Readコマンドヘッダ送信
              {
-                 int sendLen = Send(cmdReadFlashHeader, null, 0, Timeout.WriteReceive);
+                 int sendLen = Send(cmdReadFlashHeader, null, 0, Timeout.ReadSend);
                  if (sendLen != cmdReadFlashHeader.Length) return false;
              }
 
              // Flash from NAND 応答データ受信
              {
                  Header rspReadFlashHeader = new Header();
-                 int recvLen = Receive(rspReadFlashHeader, data, count, Timeout.WriteSend);
+                 int recvLen = Receive(rspReadFlashHeader, data, count, Timeout.ReadReceive);
                  // On a short read, the header may still have been parsed; command 0xFFFF then
                  // marks a device that does not support this read.
                  if (recvLen != (rspReadFlashHeader.Length + count))
@@ -709,7 +708,7 @@ namespace DATACONNECTION
             {
                 string modelName = "";
 
-                for (int i = 0; i < 16; i++)
+                for (int i = 0; i < FsmPCUGConst.INFORMATION_LENGTH; i++)
                 {
                     // NULs are dropped, but the loop keeps going past them, so text after a NUL is
                     // joined on.
@@ -728,7 +727,7 @@ namespace DATACONNECTION
                 string version = "";
                 bool flg = false;
 
-                for (int i = 0; i < 16; i++)
+                for (int i = 0; i < FsmPCUGConst.INFORMATION_LENGTH; i++)
                 {
                     char c = (char)(byteArray[i + position]);
 

@@ -267,10 +267,10 @@ namespace DATACONNECTION {
             isGettingInformation_ = true;
             RenewStatus(EnUpgradeState.STATE_VOID);
 
-            bool isGettingVersionIndicationSuccess = VersionManager.GetUpdateInformation(urlUpdateInformation);
+            bool isGettingInformationFailed = VersionManager.GetUpdateInformation(urlUpdateInformation);
             
             if (isErrorMessageEnable) {
-                if (isGettingVersionIndicationSuccess) {
+                if (isGettingInformationFailed) {
                     FsmText.ShowErrorMessage(FsmText.ERROR_NETWORK_CONNECTION, "Data Connection");
                 }
             }
@@ -312,7 +312,7 @@ namespace DATACONNECTION {
                     {
                         process = new DelTouchControl(() => { DownloadAndUpgrade(null, null); });
                     }
-                    Invoke((Delegate)process);
+                    Invoke(process);
                 }
             }
             if (!isDownloadStarted) // DownloadAndUpgrade leaves the state to the download it started, or idle
@@ -499,12 +499,12 @@ namespace DATACONNECTION {
         private void WriteOutIniFileForUpdate() {
             IniFileForUpdate.Create();
             IniFileForUpdate.directoryProgramFiles.value = Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath) + @"\";
-            IniFileForUpdate.directoryElnozo.value = @"C:\Elnozo\31Series\DataConnection\";
-            IniFileForUpdate.executableName.value = @"DataConnection31.exe";
+            IniFileForUpdate.directoryElnozo.value = FsmUpdateInformation.DIRECTORY_ELNOZO;
+            IniFileForUpdate.executableName.value = FsmUpdateInformation.EXECUTABLE_NAME;
             IniFileForUpdate.urlUpdateServer.value = urlUpdateServer;
             IniFileForUpdate.locationUpdateInformation.value = urlUpdateInformation;
             IniFileForUpdate.locationDownloader.value = IniFile.locationDownloader.value;
-            IniFileForUpdate.idPcSoftware.value = "DC31";
+            IniFileForUpdate.idPcSoftware.value = FsmUpdateInformation.ID_PC_SOFTWARE;
             IniFileForUpdate.remoteDirectory.value = VersionManager.latestPcSoftware.directory;
             IniFileForUpdate.downloadInformationSelnodorFile.value = VersionManager.latestPcSoftware.fileName;
             IniFileForUpdate.newVersion.value = VersionManager.latestPcSoftware.version.Replace(".", "");
@@ -888,14 +888,14 @@ namespace DATACONNECTION {
                 if (tempSizeOfData[i] == 0)
                     break;
                 Pcug.startData[i] = startPage;
-                int index = (int)(startPage * 0x1000);
+                int index = startPage * 0x1000;
                 int readPointOfExpandeBuffer = tempStartData[i];
-                int writePointOfExpandeBuffer = (int)(tempSizeOfData[i]);
-                if (!IsInRange(ExpandBuffer, readPointOfExpandeBuffer, writePointOfExpandeBuffer))
+                int lengthOfSection = tempSizeOfData[i];
+                if (!IsInRange(ExpandBuffer, readPointOfExpandeBuffer, lengthOfSection))
                     return true;
-                if (index < 0 || index > Pcug.WriteROMData.Length - writePointOfExpandeBuffer)
+                if (index < 0 || index > Pcug.WriteROMData.Length - lengthOfSection)
                     return true;
-                for (offset = 0; offset < writePointOfExpandeBuffer; offset++) {
+                for (offset = 0; offset < lengthOfSection; offset++) {
                     Pcug.WriteROMData[index + offset] = ExpandBuffer[readPointOfExpandeBuffer];
                     readPointOfExpandeBuffer++;
                 }

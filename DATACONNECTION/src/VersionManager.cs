@@ -115,12 +115,11 @@ namespace DATACONNECTION
         }
 
         // ネットワーク接続状態
-        private static bool isNetworkConnected
+        private static bool isNetworkUnavailable
         {
             get
             {
-                // Despite its name, this returns true when no network is available, which is why
-                // GetUpdateInformation returns on true.
+                // True when no network is available.
                 return (!(NetworkInterface.GetIsNetworkAvailable()));
             }
         }
@@ -156,9 +155,8 @@ namespace DATACONNECTION
             // ネットワーク接続確認
             {
                 // Returns true, the error value, when no network interface is available.
-                if (isNetworkConnected) return true;
+                if (isNetworkUnavailable) return true;
             }
-            ;
 
             var xmlDoc = new XmlDocument();
             // Null resolver stops the document from fetching external DTDs or entities while it
@@ -196,12 +194,12 @@ namespace DATACONNECTION
 
                     switch (modelNode.InnerText)
                     {
-                        case "31SR":    // fw
+                        case FsmUpdateInformation.ID_FIRMWARE:    // fw
                             // The bool result of PerseXML is ignored; a missing date or version
                             // leaves isChecked false, but fields read before the failure stay set.
                             latestFirmware_.PerseXML(eachNode, nameSpaceManager);
                             break;
-                        case "DC31":    // pc software
+                        case FsmUpdateInformation.ID_PC_SOFTWARE:    // pc software
                             latestPcSoftware_.PerseXML(eachNode, nameSpaceManager);
                             break;
                         // Entries for other models are skipped without error.

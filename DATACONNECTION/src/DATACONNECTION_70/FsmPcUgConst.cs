@@ -84,12 +84,12 @@ namespace DATACONNECTION_70
             // 126 ends at 0x7EFFFF, just below the small-sector block.
             if ((0 <= sectorNumber) && (sectorNumber <= 126))
             {
-                sectorInfo.sectorSize   = ADDRESS_PROGRAM_START;
+                sectorInfo.sectorSize   = 0x10000;
                 // The UInt32 casts keep the product unsigned; for example, sector 5 gives 0x10000
                 // * 5 = 0x050000.
-                sectorInfo.startAddress = (UInt32)sectorInfo.sectorSize * (UInt32)sectorNumber;
+                sectorInfo.startAddress = sectorInfo.sectorSize * (UInt32)sectorNumber;
                 // The end address is inclusive; for sector 5 that is 0x10000 * 6 - 1 = 0x05FFFF.
-                sectorInfo.endAddress   = (UInt32)sectorInfo.sectorSize * (UInt32)(sectorNumber + 1) - 1;
+                sectorInfo.endAddress   = sectorInfo.sectorSize * (UInt32)(sectorNumber + 1) - 1;
                 return false;
             }
             else if ((127 <= sectorNumber) && (sectorNumber <= 134))
@@ -99,8 +99,8 @@ namespace DATACONNECTION_70
                 sectorInfo.sectorSize   = 0x2000;
                 // For example, sector 128 starts at 0x2000 * 1 + 0x7F0000 = 0x7F2000 and ends at
                 // 0x7F3FFF.
-                sectorInfo.startAddress = (UInt32)sectorInfo.sectorSize * (UInt32)(sectorNumber - 127) + 0x7F0000;
-                sectorInfo.endAddress   = (UInt32)sectorInfo.sectorSize * (UInt32)((sectorNumber - 127) + 1) - 1 + 0x7F0000;
+                sectorInfo.startAddress = sectorInfo.sectorSize * (UInt32)(sectorNumber - 127) + 0x7F0000;
+                sectorInfo.endAddress   = sectorInfo.sectorSize * (UInt32)((sectorNumber - 127) + 1) - 1 + 0x7F0000;
                 return false;
             }
             else
